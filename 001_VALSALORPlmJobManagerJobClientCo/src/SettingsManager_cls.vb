@@ -335,7 +335,7 @@ Implements ISettingsManager_cls
         ' TEST and DEBUG must both appear, in any case and any order, so "TestDebug" and
         ' "debug-test" both qualify. An empty value also ends up in the Else branch.
         If Not GetJobServerCommandLineArgs().JobClientStartMode = Nothing AndAlso GetJobServerCommandLineArgs().JobClientStartMode.ToUpper.Contains("TEST") AndAlso GetJobServerCommandLineArgs().JobClientStartMode.ToUpper.Contains("DEBUG") Then
-            mySettings.JobClientStartMode = JobServer.ClientCommunication.HostInfo_cls.ClientMode.TestDebug
+            mySettings.JobClientStartMode = JobServer.ClientCommunication.HostInfo_cls.ClientMode.TestAndDebug
         Else
             ' Only the first letter counts, so "Preview" and "p" both select PreviewMode. Unknown
             ' letters give Automatic. Substring(0, 1) needs a value of at least one character.

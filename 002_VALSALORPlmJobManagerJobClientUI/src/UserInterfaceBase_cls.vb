@@ -122,7 +122,7 @@ Public MustInherit Class UserInterfaceBase_cls
     End Get
   End Property
 
-  Public Overridable Sub ChangeJobClientModeTo(JobClientMode As HostInfo_cls.ClientMode, Optional setToPreviousMode_p As Boolean = False) Implements IUserInterface.ChangeJobClientModeTo
+  Public Overridable Sub ChangeJobClientModeTo(JobClientMode As HostInfo_cls.ClientMode, Optional setToPreviousMode_p As Boolean = False)
 
     ' If the client answers synchronously through IN_JobClientModeResponse, CurrentJobClientMode
     ' is fresh for the comparison below. Without a handler the last known value is used.
@@ -132,7 +132,7 @@ Public MustInherit Class UserInterfaceBase_cls
     ' JobClientMode is used unchanged.
     If setToPreviousMode_p Then
       'Make sure that the preious mode is not the current mode, else we create a deadlock
-      If CurrentJobClientMode = HostInfo_cls.ClientMode.paused Then
+      If CurrentJobClientMode = HostInfo_cls.ClientMode.Stand Then
         If PreviousClientMode IsNot Nothing Then
           JobClientMode = PreviousClientMode.Value
         Else

@@ -29,14 +29,14 @@ Public Class ServiceUI_cls
                 ' Requests are handled in this fixed order within one pass, so if pause and
                 ' continue are both pending, continue is applied last and wins.
                 If IsPauseRequested Then
-                    Dim m = JobServer.ClientCommunication.HostInfo_cls.ClientMode.StopClient
+                    Dim m = JobServer.ClientCommunication.HostInfo_cls.ClientMode.Stand
                     Log.Debug("Changing JobClientMode to {0}", m)
                     MyBase.ChangeJobClientModeTo(m, False)
                     IsPauseRequested = False
                 End If
 
                 If IsContinueRequested Then
-                    Dim m = JobServer.ClientCommunication.HostInfo_cls.ClientMode.GetAndProcessJobs
+                    Dim m = JobServer.ClientCommunication.HostInfo_cls.ClientMode.Automatic
                     Log.Debug("Changing JobClientMode to {0}", m)
                     MyBase.ChangeJobClientModeTo(m, False)
                     '"Reconnect" initiieren
@@ -45,7 +45,7 @@ Public Class ServiceUI_cls
                 End If
 
                 If IsFinishAndQuitRequested Then
-                    Dim m = JobServer.ClientCommunication.HostInfo_cls.ClientMode.FinishAndStop
+                    Dim m = JobServer.ClientCommunication.HostInfo_cls.ClientMode.SetToFinish
                     Log.Debug("Changing JobClientMode to {0}", m)
                     MyBase.ChangeJobClientModeTo(m, False)
                     IsFinishAndQuitRequested = False
@@ -95,7 +95,7 @@ Public Class ServiceUI_cls
 
     Public Overrides ReadOnly Property ApplicationType As DomainModel.ApplicationType
         Get
-            Return ApplicationType.ServiceUserInterface
+            Return ApplicationType.WinService
         End Get
     End Property
 

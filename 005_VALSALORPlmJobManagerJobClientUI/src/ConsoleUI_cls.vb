@@ -299,7 +299,7 @@ Public Class ConsoleUI_cls
     End Sub
 
     Public Overrides Sub IN_TransferStarted(TransferInfo As TransferInfo_cls)
-        If TransferInfo.Direction = Communication.TransferDirection.Sending Then
+        If TransferInfo.Direction = Communication.TransferDirection.ClientToServer Then
             Console.WriteLine("")
             ' Sending shows the job name, while receiving shows only the total byte count.
             Console.Write("sending completed Job...: {0} ", TransferInfo.TransportPaket.ExecutedJobInfo.Name)
@@ -339,9 +339,9 @@ Public Class ConsoleUI_cls
     Private Overloads Function GetDirectionMeaning(direction As TransferDirection) As String
         Dim sDirectionMeaning As String
         Select Case direction
-            Case TransferDirection.Receiving
+            Case TransferDirection.ServerToClient
                 sDirectionMeaning = "receiving"
-            Case TransferDirection.Sending
+            Case TransferDirection.ClientToServer
                 sDirectionMeaning = "sending"
             Case Else
                 sDirectionMeaning = "unknown"
@@ -354,10 +354,10 @@ Public Class ConsoleUI_cls
         Select Case ExecutingJobInformation.JobInformationTyp
             ' JobEnd and OutputData print the same captured message. All other types print
             ' nothing.
-            Case Core.JobExecuting.JobInformationType.JobEnd
+            Case Core.JobExecuting.JobInformationType.ExecutingFinished
                 Console.WriteLine("")
                 Console.Write(ExecutingJobInformation.StandardOutputErrorMessage)
-            Case Core.JobExecuting.JobInformationType.OutputData
+            Case Core.JobExecuting.JobInformationType.StandardOutputData
                 Console.WriteLine("")
                 Console.Write(ExecutingJobInformation.StandardOutputErrorMessage)
             Case Else

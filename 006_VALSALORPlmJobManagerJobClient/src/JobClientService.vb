@@ -145,7 +145,7 @@ Public Class JobClientService
             System.Threading.Thread.Sleep(10)
             ' Ends the wait when either the worker cleared its flag or the thread itself has
             ' ended.
-            If Not WorkerThreadIsRunning OrElse WorkerThread.ThreadState = ThreadState.Stopped OrElse WorkerThread.ThreadState = ThreadState.Aborted Then
+            If Not WorkerThreadIsRunning OrElse WorkerThread.ThreadState = Threading.ThreadState.Stopped OrElse WorkerThread.ThreadState = Threading.ThreadState.Aborted Then
                EventLogSafeWriteEntry($"The worker thread was {WorkerThread.ThreadState}, workerThreadIsRunning was {WorkerThreadIsRunning}. Ending service.", EventLogEntryType.Information)
                Exit Do
             End If

@@ -64,7 +64,7 @@ Module JobClientStart
             Call DirectCast(New ConsoleUI_cls(My.Application.CommandLineArgs), IUserInterface).SetWindowTitleAndBackgroundColor()
             Console.ForegroundColor = ConsoleColor.Red
             Console.Beep()
-            Timeout(10000, msg)
+            ConsoleTools.Timeout(10000, msg)
         End If
 
     End Sub

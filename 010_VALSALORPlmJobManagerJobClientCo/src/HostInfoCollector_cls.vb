@@ -16,7 +16,7 @@ Public Class HostInfoCollector_cls
 	Private JobControlActivStatusListCurrent As List(Of JobServer.JobMgrActivStatusRule_cls)
 	Event OUT_CurrentJobControlActivStatusList() Implements IHostInfoCollector_cls.OUT_CurrentJobControlActivStatusList
 
-	Private JobClientMode As HostInfo_cls.ClientMode = HostInfo_cls.ClientMode.runmode
+	Private JobClientMode As HostInfo_cls.ClientMode = HostInfo_cls.ClientMode.Automatic
 	Event OUT_QueryJobClientMode() Implements IHostInfoCollector_cls.OUT_QueryJobClientMode
 
 	''' <summary>
@@ -135,7 +135,7 @@ Public Class HostInfoCollector_cls
 	''' <summary>
 	''' The events are raised synchronously, so handlers must call the matching IN_ method
 	''' before returning. The field is copied only after that. Without a handler, the previous
-	''' value is copied: Nothing for jobs and list before the first report, runmode for the
+	''' value is copied: Nothing for jobs and list before the first report, Automatic for the
 	''' mode.
 	''' </summary>
 	Public Sub HostJobInfoRequest() Implements IHostInfoCollector_cls.HostJobInfoRequest

@@ -166,7 +166,7 @@ Public Class HostInfoTools_cls
         Return result
     End Function
 
-    Public Function PerformanceCounterCreate(ByVal categoryName As String, ByVal counterName As String, ByVal instanceName As String) As Diagnostics.PerformanceCounter Implements IHostInfoTools_cls.PerformanceCounterCreate
+    Public Function PerformanceCounterCreate(ByVal categoryName As String, ByVal counterName As String, ByVal instanceName As String) As Diagnostics.PerformanceCounter
         Dim result As PerformanceCounter = Nothing
         Try
             ' An empty instance name selects the two-argument constructor, which suits
@@ -186,7 +186,7 @@ Public Class HostInfoTools_cls
         Return result
     End Function
 
-    Public Function PerformanceCounterGetNextValue(ByVal performanceCounter As Diagnostics.PerformanceCounter) As Single Implements IHostInfoTools_cls.PerformanceCounterGetNextValue
+    Public Function PerformanceCounterGetNextValue(ByVal performanceCounter As Diagnostics.PerformanceCounter) As Single
         If performanceCounter IsNot Nothing Then
             Dim result = performanceCounter.NextValue()
             Return result

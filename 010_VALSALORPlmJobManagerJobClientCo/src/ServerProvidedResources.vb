@@ -215,7 +215,7 @@ Public Class ServerProvidedResources
     ''' missing or unreadable.
     ''' </summary>
     <Obsolete("No longer required", True)>
-    Public Function TryReadTextFileIfExists(filePath As String) As String Implements IServerProvidedResources.TryReadTextFileIfExists
+    Public Function TryReadTextFileIfExists(filePath As String) As String
         Dim versionContent As String = ""
         Try
             If (System.IO.File.Exists(filePath) = False) Then
