@@ -11,6 +11,7 @@ Imports VALSALOR.PlmJobManager.JobClient.Communication
 Imports VALSALOR.PlmJobManager.JobClient.Settings
 Imports VALSALOR.PlmJobManager.JobClient.Core.JobExecuting
 Imports Jf.Library.Tools.Filesystem
+Imports VALSALOR.PlmJobManager.JobServer.ClientCommunication.Compression
 
 
 Public Class ApplicationBuilder
@@ -44,6 +45,113 @@ Public Class ApplicationBuilder
     Private ReportJobClientModeToUIContextSwitcher As EBCSyncContextSwitcher(Of HostInfo_cls.ClientMode)
 
     Private ReportJobWindowModeToUIContextSwitcher As EBCSyncContextSwitcher(Of WindowMode)
+
+    ''' <summary>
+    ''' Creates the real classes, joins every OUT_ event to its IN_ partner and starts the
+    ''' application thread. The UI's Run is left to the caller.
+    ''' </summary>
+    Public Sub BuildAndRun(ByVal args As ObjectModel.ReadOnlyCollection(Of String), ByVal ui As IUserInterface)
+        ' First, so that LogTarget_ApplDefOutxx can hand log lines to the UI.
+        MessageContextSwitcher = New EBCSyncContextSwitcher(Of UIMessage_cls)
+        AddHandler MessageContextSwitcher.OnMessage, AddressOf ui.IN_Message
+
+        Dim settingsManager As ISettingsManager_cls = New SettingsManager_cls(args)
+        Dim settings = settingsManager.GetSettings
+        Dim compression As ICompression = New ZipCompression_cls(settings.CompressionSettings.CompressionLevelName)
+        With VALSALOR.Tools.JF_Unity.GetUnityContainer
+            .RegisterInstance(Of ISettingsManager_cls)(settingsManager)
+            .RegisterType(Of IServerProvidedResources, ServerProvidedResources)()
+            .RegisterInstance(Of ICompression)(compression)
+            .RegisterType(Of IDebugger, UI.Debugger)()
+        End With
+
+        TryExecuteOnStart(settings.ExecuteOnStart, settings.ExecuteOnStartArguments)
+
+        Dim hostInfoTools = HostInfoToolsFactory.GetInstance
+        PerformanceCounterCollector_obj = New PerformanceCouterCollector_cls(1000, hostInfoTools)
+        PerformanceCounterCollectorThread_obj = New Thread(AddressOf PerformanceCounterCollector_obj.Run) With {.Name = "PerformanceCounterCollector", .IsBackground = True}
+        PerformanceCounterCollectorThread_obj.Start()
+        Dim collector As IHostInfoCollector_cls = New HostInfoCollector_cls(PerformanceCounterCollector_obj, hostInfoTools)
+
+        JobExecuter_obj = New JobExecuter_cls(settings, compression)
+        JobServerConnector_obj = New JobServerConnector.JobServerConnector(settings, collector, New ServerProvidedResources)
+        Application_obj = New Application_cls(settings)
+
+        ' UI requests
+        AddHandler ui.OUT_ChangeJobClientMode, AddressOf Application_obj.IN_SetJobClientMode
+        AddHandler ui.OUT_QueryJobClientMode, AddressOf Application_obj.IN_QueryJobClientMode
+        AddHandler collector.OUT_QueryJobClientMode, AddressOf Application_obj.IN_QueryJobClientMode
+        AddHandler ui.OUT_ReconnectNowToJobServer, AddressOf Application_obj.IN_ReconnectNowToJobServer
+        AddHandler ui.OUT_RequestOpenExplorerWithDataFolder, AddressOf Application_obj.IN_OpenExplorerWithDataFolder
+        AddHandler ui.OUT_CancelSystemRebootRequest, AddressOf Application_obj.IN_CancelSystemRebootRequest
+        AddHandler ui.OUT_ApplicationEndRequest, AddressOf Application_obj.IN_ApplicationEndRequest
+        AddHandler ui.OUT_AbortJobServerConnection, AddressOf JobServerConnector_obj.IN_AbortConnection
+        AddHandler ui.OUT_RequestDefaultWindowModeChange, AddressOf Application_obj.IN_JobWindowModeSet
+        AddHandler ui.OUT_CurrentExecutingJobsRequest, AddressOf Application_obj.IN_CurrentExecutingJobsRequest
+        AddHandler collector.OUT_CurrentExecutingJobsRequest, AddressOf Application_obj.IN_CurrentExecutingJobsRequest
+        AddHandler collector.OUT_CurrentJobControlActivStatusList, AddressOf Application_obj.IN_CurrentJobControlActivStatusList
+        AddHandler ui.OUT_HostInfosRequest, AddressOf JobServerConnector_obj.IN_HostInfosRequest
+        AddHandler ui.OUT_HostDriveSettingsRequest, AddressOf JobServerConnector_obj.IN_HostDriveSettingsRequest
+        AddHandler ui.OUT_HostCPUUtilizationSettingsRequest, AddressOf JobServerConnector_obj.IN_HostCPUUtilizationSettingsRequest
+        AddHandler ui.OUT_HostMemoryUsageSettingsRequest, AddressOf JobServerConnector_obj.IN_HostMemoryUsageSettingsRequest
+        AddHandler ui.OUT_PreviousJobClientModeReport, AddressOf Application_obj.IN_PreviousJobClientModeSet
+
+        ' Application
+        AddHandler Application_obj.OUT_Message, AddressOf MessageContextSwitcher.Process
+        ReportJobClientModeToUIContextSwitcher = New EBCSyncContextSwitcher(Of HostInfo_cls.ClientMode)
+        AddHandler ReportJobClientModeToUIContextSwitcher.OnMessage, AddressOf ui.IN_JobClientModeResponse
+        AddHandler Application_obj.OUT_ReportJobClientMode, AddressOf ReportJobClientModeToUIContextSwitcher.Process
+        AddHandler Application_obj.OUT_ReportJobClientMode, AddressOf collector.IN_JobClientModeResponse
+        ReportJobWindowModeToUIContextSwitcher = New EBCSyncContextSwitcher(Of WindowMode)
+        AddHandler ReportJobWindowModeToUIContextSwitcher.OnMessage, AddressOf ui.IN_DefaultWindowModeChanged
+        AddHandler ReportJobWindowModeToUIContextSwitcher.OnMessage, AddressOf ui.IN_JobClientWindowModeResponse
+        AddHandler Application_obj.OUT_JobWindowModeChanged, AddressOf ReportJobWindowModeToUIContextSwitcher.Process
+        AddHandler Application_obj.OUT_CurrentExecutingJobsReport, AddressOf ui.IN_CurrentExecutingJobsReport
+        AddHandler Application_obj.OUT_CurrentExecutingJobsReport, AddressOf collector.IN_CurrentExecutingJobsReport
+        AddHandler Application_obj.Out_CurrentJobControlActivStatusListReport, AddressOf collector.IN_CurrentJobControlActivStatusListReport
+        AddHandler Application_obj.OUT_ApplicationEnd, AddressOf ui.IN_ApplicationEnd
+        AddHandler Application_obj.OUT_PreviousJobClientModeRequest, AddressOf ui.IN_PreviousJobClientModeReport
+        RequestJobServerConnectAsynchronizer = New EBCAsynchronizer(Of Object)
+        AddHandler RequestJobServerConnectAsynchronizer.OnAsyncProcessing, AddressOf JobServerConnector_obj.IN_Connect
+        AddHandler Application_obj.OUT_ConnectToJobServer, AddressOf RequestJobServerConnectAsynchronizer.ProcessAsync
+        AddHandler Application_obj.OUT_AbortJobServerConnection, AddressOf JobServerConnector_obj.IN_AbortConnection
+        RequestJobExecutionAsynchronizer = New EBCAsynchronizer(Of JobToExecute_cls)
+        AddHandler RequestJobExecutionAsynchronizer.OnAsyncProcessing, AddressOf JobExecuter_obj.IN_ExecuteJob
+        AddHandler Application_obj.OUT_ExecuteJob, AddressOf RequestJobExecutionAsynchronizer.ProcessAsync
+        RequestJobMonitoringAsynchronizer = New EBCAsynchronizer(Of ExecutingJobInformation_cls)
+        AddHandler RequestJobMonitoringAsynchronizer.OnAsyncProcessing, AddressOf JobExecuter_obj.IN_MonitorExistingJob
+        AddHandler Application_obj.OUT_MonitorExistingJob, AddressOf RequestJobMonitoringAsynchronizer.ProcessAsync
+        AddHandler Application_obj.OUT_CancelJobMonitoringEndExit, AddressOf JobExecuter_obj.IN_CancelJobMonitoringEndExit
+
+        ' JobServer connector
+        AddHandler JobServerConnector_obj.OUT_JobExecuteRequest, AddressOf Application_obj.IN_JobExecuteRequest
+        AddHandler JobServerConnector_obj.OUT_ChangeJobClientMode, AddressOf Application_obj.IN_SetJobClientMode
+        AddHandler JobServerConnector_obj.OUT_ConnectionClosed, AddressOf Application_obj.IN_ConnectionClosed
+        AddHandler JobServerConnector_obj.OUT_MessageReceived, AddressOf MessageContextSwitcher.Process
+        TransferStartedContextSwitcher = New EBCSyncContextSwitcher(Of TransferInfo_cls)
+        AddHandler TransferStartedContextSwitcher.OnMessage, AddressOf ui.IN_TransferStarted
+        AddHandler JobServerConnector_obj.OUT_TransferStarted, AddressOf TransferStartedContextSwitcher.Process
+        TransferProgressContextSwitcher = New EBCSyncContextSwitcher(Of TransferInfo_cls)
+        AddHandler TransferProgressContextSwitcher.OnMessage, AddressOf ui.IN_TransferProgress
+        AddHandler JobServerConnector_obj.OUT_TransferProgress, AddressOf TransferProgressContextSwitcher.Process
+        TransferFinishedContextSwitcher = New EBCSyncContextSwitcher(Of TransferInfo_cls)
+        AddHandler TransferFinishedContextSwitcher.OnMessage, AddressOf ui.IN_TransferFinished
+        AddHandler JobServerConnector_obj.OUT_TransferFinished, AddressOf TransferFinishedContextSwitcher.Process
+        AddHandler JobServerConnector_obj.OUT_HostInfos, AddressOf ui.IN_HostInfos
+        AddHandler JobServerConnector_obj.OUT_HostDriveSettings, AddressOf ui.IN_HostDriveSettings
+        AddHandler JobServerConnector_obj.OUT_HostCPUUtilizationSettings, AddressOf ui.IN_HostCPUUtilizationSettings
+        AddHandler JobServerConnector_obj.OUT_HostMemoryUsageSettings, AddressOf ui.IN_HostMemoryUsageSettings
+
+        ' Job executer
+        ExecutingJobInformationContextSwitcher = New EBCSyncContextSwitcher(Of ExecutingJobInformation_cls)
+        AddHandler ExecutingJobInformationContextSwitcher.OnMessage, AddressOf ui.IN_ExecutingJobInformationReport
+        AddHandler JobExecuter_obj.OUT_ExecutingJobInformationReport, AddressOf Application_obj.IN_ExecutingJobInformationReport
+        AddHandler JobExecuter_obj.OUT_ExecutingJobInformationReport, AddressOf ExecutingJobInformationContextSwitcher.Process
+        AddHandler JobExecuter_obj.OUT_JobExecutionFinished, AddressOf Application_obj.IN_JobExecutionCompleted
+
+        ApplicationThread_obj = New Thread(AddressOf Application_obj.Run) With {.Name = "Application", .IsBackground = True}
+        ApplicationThread_obj.Start()
+    End Sub
 
     ''' <summary>
     ''' Failures are only logged as a warning, so a missing or hanging start-up program never stops
@@ -194,6 +302,7 @@ Public Class SingleInstanceLock
     Private Const LockPipeNamePrefix = "Global\PLMJobClient_SingleInstanceLock"
 
     Private ReadOnly lockStream As System.IO.Pipes.NamedPipeServerStream = Nothing
+    Private ReadOnly lockFile As IO.FileStream = Nothing
 
     Private Sub New(lockNameSuffix As String)
         Dim lockNameSuffixFinal As String
@@ -207,6 +316,13 @@ Public Class SingleInstanceLock
             _LockPipeName = LockPipeName & $"__{lockNameSuffixFinal}"
         End If
 
+        If VALSALOR.Tools.JF_Tools.IsRunningInMono Then
+            ' Mono rejects the "Global\" pipe name and holds no pipe across processes, but it
+            ' holds a file lock: a second lock on the same file throws here.
+            lockFile = New IO.FileStream(IO.Path.Combine(IO.Path.GetTempPath(), String.Join("_", LockPipeName.Split(IO.Path.GetInvalidFileNameChars))), IO.FileMode.OpenOrCreate)
+            lockFile.Lock(0, 1)
+            Return
+        End If
         ' With one allowed server instance, a second lock on the same name throws here; TryAcquire
         ' turns that into False.
         lockStream = New IO.Pipes.NamedPipeServerStream(LockPipeName, IO.Pipes.PipeDirection.InOut, maxNumberOfServerInstances:=1, transmissionMode:=IO.Pipes.PipeTransmissionMode.Byte, options:=IO.Pipes.PipeOptions.Asynchronous)
@@ -214,6 +330,7 @@ Public Class SingleInstanceLock
 
     Public Sub Dispose() Implements IDisposable.Dispose
         lockStream?.Dispose()
+        lockFile?.Dispose()
     End Sub
 
 

@@ -2,6 +2,7 @@
 ' the JobServer. Both ends use these same classes.
 Imports System.IO
 Imports System.IO.Compression
+Imports System.Runtime.Serialization.Formatters.Binary
 Imports JobManagerCSLib.HostSystemUsage
 
 Namespace VALSALOR.PlmJobManager.JobServer.ClientCommunication
@@ -135,6 +136,28 @@ Namespace VALSALOR.PlmJobManager.JobServer.ClientCommunication
         Public JobClientMode As HostInfo_cls.ClientMode
         Public WaitForNextServerConnection As TimeSpan
         Public RequestedSystemReboot As Boolean
+
+        ''' <summary>
+        ''' A packet with a job or a file; only these show as transfers.
+        ''' </summary>
+        Public ReadOnly Property CarriesFile As Boolean
+            Get
+                Return JobToExecute IsNot Nothing OrElse Data IsNot Nothing
+            End Get
+        End Property
+
+        Public Function ToBytes() As Byte()
+            Using stream As New MemoryStream
+                Call New BinaryFormatter().Serialize(stream, Me)
+                Return stream.ToArray
+            End Using
+        End Function
+
+        Public Shared Function FromBytes(bytes As Byte()) As TransportPaket_cls
+            Using stream As New MemoryStream(bytes)
+                Return DirectCast(New BinaryFormatter().Deserialize(stream), TransportPaket_cls)
+            End Using
+        End Function
     End Class
 
     Public Class SendAndReceiveProgress
@@ -166,8 +189,8 @@ Namespace VALSALOR.PlmJobManager.JobServer.ClientCommunication.Compression
 
         Private ReadOnly Level As CompressionLevel
 
-        Public Sub New(level As CompressionLevel)
-            Me.Level = level
+        Public Sub New(levelName As String)
+            Level = DirectCast([Enum].Parse(GetType(CompressionLevel), levelName), CompressionLevel)
         End Sub
 
         Public Sub Compress(sourceFolder As String, archiveFile As String) Implements ICompression.Compress
