@@ -33,7 +33,7 @@ Namespace Core
             End Get
         End Property
 
-        Public ReadOnly Property Exists As String
+        Public ReadOnly Property Exists As Boolean
             Get
                 ' DirectoryInfo caches its state, so without Refresh a folder created or deleted
                 ' since the last check would be reported wrongly.
