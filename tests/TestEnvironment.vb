@@ -71,12 +71,26 @@ Public Module TestEnvironment
     ''' <summary>
     ''' No job folder or result of an earlier test is left in the data folder.
     ''' </summary>
-    Public Function Build(ui As IUserInterface) As ApplicationBuilder
+    Public Function Build(ui As TestConsoleUI) As IDisposable
         CleanDataFolder()
         Dim builder As New ApplicationBuilder
         builder.BuildAndRun(Args, ui)
-        Return builder
+        Return New BuiltClient With {.Builder = builder, .UI = ui}
     End Function
+
+    ''' <summary>
+    ''' Ends the client as Ctrl-Q does, then disposes the builder as the program does.
+    ''' </summary>
+    Private Class BuiltClient
+        Implements IDisposable
+        Public Builder As ApplicationBuilder
+        Public UI As TestConsoleUI
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Not UI.Closed Then UI.PressCtrlQ()
+            Builder.Dispose()
+        End Sub
+    End Class
 
     Public Sub CleanDataFolder()
         For Each jobFolder In Paths.Appl_Data_DP.GetDirectories.Where(Function(d) Not d.Name.StartsWith("_"))

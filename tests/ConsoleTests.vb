@@ -1,0 +1,139 @@
+Imports System.Threading
+Imports VALSALOR.PlmJobManager.JobClient
+Imports VALSALOR.PlmJobManager.JobClient.UI
+Imports VALSALOR.PlmJobManager.JobServer.ClientCommunication
+Imports Mode = VALSALOR.PlmJobManager.JobServer.ClientCommunication.HostInfo_cls.ClientMode
+
+''' <summary>
+''' The console client's jobs through BuildAndRun, driven by the calls its keys make.
+''' </summary>
+Public Class ConsoleTests
+
+    <Fact>
+    Public Sub ModeKeysChangeTheModeAndSpacebarReturnsFromPause()
+        Dim ui As New TestConsoleUI
+        Using Build(ui)
+            Assert.True(WaitFor(Function() ui.Mode = Mode.Automatic))
+            ui.ChangeJobClientModeTo(Mode.Test)
+            ui.ChangeJobClientModeTo(Mode.TestAndDebug)
+            Assert.Equal(Mode.TestAndDebug, ui.Mode)
+            ui.ChangeJobClientModeTo(Mode.Stand)
+            Assert.Equal(Mode.Stand, ui.Mode)
+            ui.ChangeJobClientModeTo(Mode.Automatic, True)
+            Assert.Equal(Mode.TestAndDebug, ui.Mode)
+            Assert.Contains("JobClient Mode is TestAndDebug", ui.Messages)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WindowModeKeysSetTheDefaultWindowMode()
+        Dim ui As New TestConsoleUI
+        Using Build(ui)
+            ui.PressWindowModeKey(JobToExecute_cls.WindowMode.Hidden)
+            Assert.Equal(JobToExecute_cls.WindowMode.Hidden, ui.WindowMode)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InfoKeyListsNoRunningJob()
+        Dim ui As New TestConsoleUI
+        Using Build(ui)
+            Dim jobs = ui.Jobs
+            Assert.True(jobs.Result)
+            Assert.Empty(jobs.CurrentExecutingJobs)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CtrlQEndsTheClient()
+        Dim ui As New TestConsoleUI
+        Using Build(ui)
+            ui.PressCtrlQ()
+            Assert.True(ui.Closed)
+            ui.Run()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CtrlFWithNothingToDoEndsAndCtrlPPauses()
+        Dim ui As New TestConsoleUI
+        Using Build(ui)
+            ui.ChangeJobClientModeTo(Mode.SetToPause)
+            Assert.True(WaitFor(Function() ui.Mode = Mode.Stand))
+            ui.ChangeJobClientModeTo(Mode.SetToFinish)
+            Assert.True(WaitFor(Function() ui.Closed))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CtrlFWaitsForTheResultsToGoBack()
+        Dim ui As New TestConsoleUI
+        Using Build(ui)
+            ui.ChangeJobClientModeTo(Mode.Stand)
+            File.WriteAllText(Path.Combine(Paths.Appl_BackToServer_DP.FullName, "waiting_JobLog.zip"), "")
+            ui.ChangeJobClientModeTo(Mode.SetToFinish)
+            Thread.Sleep(500)
+            Assert.False(ui.Closed)
+            File.Delete(Path.Combine(Paths.Appl_BackToServer_DP.FullName, "waiting_JobLog.zip"))
+            Assert.True(WaitFor(Function() ui.Closed))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LogLinesFromInfoOnReachTheConsole()
+        Dim ui As New TestConsoleUI
+        Using Build(ui)
+            NLog.LogManager.GetLogger("test").Info("info line for the console")
+            NLog.LogManager.GetLogger("test").Debug("debug line for the file only")
+            Assert.Contains("info line for the console", ui.Messages)
+            Assert.DoesNotContain("debug line for the file only", ui.Messages)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExplorerRebootAndCancelStartTheOsPrograms()
+        Dim standInLog = Path.Combine(Path.GetTempPath, "os-standins.log")
+        File.Delete(standInLog)
+        Dim ui As New TestConsoleUI
+        Using Build(ui)
+            ui.PressE("")
+            ui.ChangeJobClientModeTo(Mode.Stand)
+            ui.ChangeJobClientModeTo(Mode.SetToReboot)
+            Assert.True(WaitFor(Function() File.Exists(standInLog) AndAlso File.ReadAllText(standInLog).Contains("shutdown.exe /r")))
+            ui.PressC()
+            Assert.True(WaitFor(Function() File.ReadAllText(standInLog).Contains("shutdown.exe /a")))
+            Assert.Equal(Mode.Stand, ui.Mode)
+            Assert.Contains($"explorer.exe {Paths.Appl_Data_DP.FullName}", File.ReadAllText(standInLog))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DebuggerWindowListsLogLines()
+        Dim ui As New TestConsoleUI
+        Using Build(ui)
+            Dim debugger = DirectCast(VALSALOR.Tools.JF_Unity.GetUnityContainer.Resolve(GetType(IDebugger)), UI.Debugger)
+            Dim windowThread As New Thread(Sub() debugger.Run())
+            windowThread.SetApartmentState(ApartmentState.STA)
+            windowThread.Start()
+            Assert.True(WaitFor(Function() debugger.IsVisible))
+            NLog.LogManager.GetLogger("test").Warn("line for the debugger")
+            Dim list = DirectCast(GetType(UI.Debugger).GetProperty("DebugList", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(debugger), ListView)
+            Assert.True(WaitFor(Function() CBool(debugger.Invoke(Function() list.Items.Cast(Of ListViewItem).Any(Function(i) i.SubItems(4).Text = "line for the debugger")))))
+            debugger.Invoke(Sub() debugger.Close())
+            Assert.True(windowThread.Join(5000))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SecondStartOnTheSameRootIsRefused()
+        Dim held As SingleInstanceLock = Nothing
+        Assert.True(SingleInstanceLock.TryAcquire(Args.ToArray, held))
+        Using held
+            Dim second = StartProgram("JobClient.exe", String.Join(" ", Args))
+            Dim output = second.StandardOutput.ReadLine & second.StandardOutput.ReadLine & second.StandardOutput.ReadLine & second.StandardOutput.ReadLine
+            second.Kill()
+            Assert.Contains("only one instance at a time is allowed", output)
+        End Using
+    End Sub
+
+End Class
