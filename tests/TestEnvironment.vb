@@ -34,7 +34,7 @@ Public Module TestEnvironment
     End Function
 
     Public Function StartProgram(exe As String, arguments As String) As Process
-        Dim program = Process.Start(New ProcessStartInfo("mono", $"""{BinPath(exe)}"" {arguments}") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardInput = True})
+        Dim program = Process.Start(New ProcessStartInfo("mono", $"""{BinPath(exe)}"" {arguments}") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .RedirectStandardInput = True})
         AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() If Not program.HasExited Then program.Kill()
         Return program
     End Function
@@ -71,8 +71,8 @@ Public Module TestEnvironment
     ''' <summary>
     ''' No job folder or result of an earlier test is left in the data folder.
     ''' </summary>
-    Public Function Build(ui As TestConsoleUI) As IDisposable
-        CleanDataFolder()
+    Public Function Build(ui As TestConsoleUI, Optional cleanDataFolder As Boolean = True) As IDisposable
+        If cleanDataFolder Then TestEnvironment.CleanDataFolder()
         Dim builder As New ApplicationBuilder
         builder.BuildAndRun(Args, ui)
         Return New BuiltClient With {.Builder = builder, .UI = ui}

@@ -27,6 +27,7 @@ Module JobServerStandIn
             Directory.CreateDirectory(Path.Combine(Folder, subFolder))
         Next
         Dim listener As New TcpListener(IPAddress.Loopback, port)
+        listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
         listener.Start()
         Print($"JobServer stand-in on 127.0.0.1:{port}, folder {Folder}")
         Do
@@ -106,7 +107,7 @@ Module JobServerStandIn
         Dim resources = New DirectoryInfo(Path.Combine(Folder, "resources")).GetFiles("*.zip").OrderByDescending(Function(f) f.LastWriteTime).FirstOrDefault
         If resources IsNot Nothing Then
             Dim version = resources.LastWriteTime.AddTicks(-(resources.LastWriteTime.Ticks Mod TimeSpan.TicksPerSecond))
-            If hostInfo.ServerProvidedResourcesCurrentVersionTimestamp <> version Then
+            If Not hostInfo.ServerProvidedResourcesCurrentVersionTimestamp.Equals(version) Then
                 Send(stream, New TransportPaket_cls With {.PaketType = PaketTyp.ServerProvidedResources, .FileName = resources.Name, .Data = File.ReadAllBytes(resources.FullName), .VersionTimestamp = version})
                 Print($"resources {resources.Name} version {version} sent")
             End If

@@ -54,7 +54,11 @@ Namespace JobExecuting
                 AddHandler jobProcess.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing Then WriteJobLog(jobFolder, e.Data) : Report(JobInformationType.StandardOutputData, JobToExecute, jobFolder, startedProcess, e.Data)
                 AddHandler jobProcess.ErrorDataReceived, Sub(sender, e) If e.Data IsNot Nothing Then WriteJobLog(jobFolder, e.Data) : Report(JobInformationType.StandardErrorData, JobToExecute, jobFolder, startedProcess, e.Data)
                 jobProcess.Start()
-                Call New JobProcessInfo(jobProcess).WriteToFile(jobFolder)
+                Try
+                    Call New JobProcessInfo(jobProcess).WriteToFile(jobFolder)
+                Catch ex As InvalidOperationException
+                    ' the process has already ended: there is nothing to find again at the next start
+                End Try
                 Report(JobInformationType.ExecutionStarted, JobToExecute, jobFolder, jobProcess, $"Job {JobToExecute.JobPaketName} started: {jobProcess.StartInfo.FileName} {jobProcess.StartInfo.Arguments}")
                 jobProcess.BeginOutputReadLine()
                 jobProcess.BeginErrorReadLine()
