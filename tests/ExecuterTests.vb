@@ -92,7 +92,8 @@ Public Class ExecuterTests
             Assert.True(WaitFor(Function() ui2.Reports.Any(Function(r) r.JobInformationTyp = JobInformationType.ExecutionJoined)))
             running.Kill()
             Assert.True(WaitFor(Function() ui2.Reports.Any(Function(r) r.JobInformationTyp = JobInformationType.ExecutingFinished)))
-            Assert.True(File.Exists(Path.Combine(Paths.Appl_BackToServer_DP.FullName, "running_JobLog.zip")))
+            ' packed for the way back, and sent already where the stand-in runs
+            Assert.True(WaitFor(Function() File.Exists(Path.Combine(Paths.Appl_BackToServer_DP.FullName, "running_JobLog.zip")) OrElse File.Exists(Path.Combine(ServerFolder, "results", "running_JobLog.zip"))))
             Assert.DoesNotContain(ui2.Reports, Function(r) r.ExecutingJob.JobPaketName = "gone")
             Assert.Empty(ui2.Jobs.CurrentExecutingJobs)
         End Using
