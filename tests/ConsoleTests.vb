@@ -66,16 +66,15 @@ Public Class ConsoleTests
     End Sub
 
     <Fact>
-    Public Sub CtrlFWaitsForTheResultsToGoBack()
+    Public Sub CtrlFEndsOnlyAfterTheResultsWentBack()
+        StartStandIn()
         Dim ui As New TestConsoleUI
         Using Build(ui)
             ui.ChangeJobClientModeTo(Mode.Stand)
             File.WriteAllText(Path.Combine(Paths.Appl_BackToServer_DP.FullName, "waiting_JobLog.zip"), "")
             ui.ChangeJobClientModeTo(Mode.SetToFinish)
-            Thread.Sleep(500)
-            Assert.False(ui.Closed)
-            File.Delete(Path.Combine(Paths.Appl_BackToServer_DP.FullName, "waiting_JobLog.zip"))
             Assert.True(WaitFor(Function() ui.Closed))
+            Assert.True(File.Exists(Path.Combine(ServerFolder, "results", "waiting_JobLog.zip")))
         End Using
     End Sub
 
