@@ -110,16 +110,20 @@ Public Class ConsoleTests
     Public Sub DebuggerWindowListsLogLines()
         Dim ui As New TestConsoleUI
         Using Build(ui)
-            Dim debugger = DirectCast(VALSALOR.Tools.JF_Unity.GetUnityContainer.Resolve(GetType(IDebugger)), UI.Debugger)
-            Dim windowThread As New Thread(Sub() debugger.Run())
-            windowThread.SetApartmentState(ApartmentState.STA)
-            windowThread.Start()
+            ' no connections: the window's log rule sees only the lines of this test
+            ui.ChangeJobClientModeTo(Mode.Stand)
+            Dim debugger As UI.Debugger = Nothing
+            Dim window = UiThread.Run(Sub()
+                                          debugger = DirectCast(VALSALOR.Tools.JF_Unity.GetUnityContainer.Resolve(GetType(IDebugger)), UI.Debugger)
+                                          debugger.Run()
+                                      End Sub)
+            Assert.True(WaitFor(Function() debugger IsNot Nothing))
             Assert.True(WaitFor(Function() debugger.IsVisible))
             NLog.LogManager.GetLogger("test").Warn("line for the debugger")
             Dim list = DirectCast(GetType(UI.Debugger).GetProperty("DebugList", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(debugger), ListView)
-            Assert.True(WaitFor(Function() CBool(debugger.Invoke(Function() list.Items.Cast(Of ListViewItem).Any(Function(i) i.SubItems(4).Text = "line for the debugger")))))
+            Assert.True(WaitFor(Function() CBool(debugger.Invoke(Function() list.Items.Cast(Of ListViewItem).Any(Function(i) i.SubItems.Count > 4 AndAlso i.SubItems(4).Text = "line for the debugger")))))
             debugger.Invoke(Sub() debugger.Close())
-            Assert.True(windowThread.Join(5000))
+            Assert.True(window.Wait(5000))
         End Using
     End Sub
 

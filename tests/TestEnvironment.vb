@@ -184,3 +184,37 @@ Public Module Services
         End With
     End Sub
 End Module
+
+''' <summary>
+''' One STA thread runs the windows of all tests in turn: Mono's Windows Forms serve a single UI
+''' thread reliably, not one thread after another.
+''' </summary>
+Public Module UiThread
+    Private ReadOnly Work As New BlockingCollection(Of Action)
+    Private Worker As Thread
+
+    ''' <summary>
+    ''' Runs the action on the UI thread; the task ends with it.
+    ''' </summary>
+    Public Function Run(action As Action) As Tasks.Task
+        If Worker Is Nothing Then
+            Worker = New Thread(Sub()
+                                    For Each item In Work.GetConsumingEnumerable
+                                        item()
+                                    Next
+                                End Sub) With {.IsBackground = True}
+            Worker.SetApartmentState(ApartmentState.STA)
+            Worker.Start()
+        End If
+        Dim done As New Tasks.TaskCompletionSource(Of Boolean)
+        Work.Add(Sub()
+                     Try
+                         action()
+                         done.SetResult(True)
+                     Catch ex As Exception
+                         done.SetException(ex)
+                     End Try
+                 End Sub)
+        Return done.Task
+    End Function
+End Module

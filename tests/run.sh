@@ -10,7 +10,7 @@ runner="$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9
 xvfb=()
 command -v xvfb-run >/dev/null && xvfb=(xvfb-run -a)
 set +e
-"${xvfb[@]}" mono "$runner" tests/bin/Debug/Tests.dll -parallel none | tee "$TMPDIR/xunit.txt"
+timeout 1200 "${xvfb[@]}" mono "$runner" tests/bin/Debug/Tests.dll -parallel none | tee "$TMPDIR/xunit.txt"
 status=${PIPESTATUS[0]}
 set -e
 sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$TMPDIR/xunit.txt" | tail -1 |

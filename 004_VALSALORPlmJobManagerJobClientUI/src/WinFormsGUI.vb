@@ -20,7 +20,7 @@ Public Class WinFormsGUI
 
     Public ReadOnly Property ApplicationType() As DomainModel.ApplicationType Implements IUserInterface.ApplicationType
         Get
-            Return DomainModel.ApplicationType.WinFormsGUI
+            Return DomainModel.ApplicationType.WinForms
         End Get
     End Property
 
@@ -48,9 +48,9 @@ Public Class WinFormsGUI
 
 
         Select Case TransferInfo.Direction
-            Case Communication.TransferDirection.in
+            Case Communication.TransferDirection.ServerToClient
                 sb.Append("receiving")
-            Case Communication.TransferDirection.out
+            Case Communication.TransferDirection.ClientToServer
                 sb.Append("sending")
         End Select
         ' For 1536000 bytes this gives "1,500.0kb", with separators from the current culture. If
@@ -81,19 +81,19 @@ Public Class WinFormsGUI
         ' Any information type not listed here is ignored.
         Select Case ExecutingJobInformation.JobInformationTyp
             ' Both information types open a tab and write the same two lines to it.
-            Case JobClient.Core.JobExecuting.JobInformationType.JobProcessStarted, _
-                 JobClient.Core.JobExecuting.JobInformationType.StillRunningJobProcessFound
+            Case JobClient.Core.JobExecuting.JobInformationType.ExecutionStarted, _
+                 JobClient.Core.JobExecuting.JobInformationType.ExecutionJoined
                 AddExecutingJob(ExecutingJobInformation)
                 WriteLineToExecutingJob(ExecutingJobInformation, String.Format("Found still running JobProcess: {0}", ExecutingJobInformation.ExecutingJob.JobPaketName))
                 WriteLineToExecutingJob(ExecutingJobInformation, String.Format("You will not see any progress of this running job."))
 
 
-            Case JobClient.Core.JobExecuting.JobInformationType.Message, _
-                 JobClient.Core.JobExecuting.JobInformationType.WARNING, _
-                 JobClient.Core.JobExecuting.JobInformationType.JobProcessFinished
+            Case JobClient.Core.JobExecuting.JobInformationType.StandardOutputData, _
+                 JobClient.Core.JobExecuting.JobInformationType.StandardErrorData, _
+                 JobClient.Core.JobExecuting.JobInformationType.ExecutionProgress
                 WriteLineToExecutingJob(ExecutingJobInformation)
 
-            Case JobClient.Core.JobExecuting.JobInformationType.JobProcessEnd
+            Case JobClient.Core.JobExecuting.JobInformationType.ExecutingFinished
                 RemoveExecutingJob(ExecutingJobInformation)
 
         End Select
@@ -278,15 +278,15 @@ Public Class WinFormsGUI
                 Me.Close()
 
             Case "AutomaticMode"
-                ' Toolbar keys map to client modes as follows: AutomaticMode to Operation,
-                ' TestMode to Debug, and StopMode to StopMode.
-                ChangeJobClientModeTo(JobServer.ClientCommunication.HostInfo_cls.ClientMode.Operation)
+                ' Toolbar keys map to client modes as follows: AutomaticMode to Automatic,
+                ' TestMode to Debug, and StopMode to Stand.
+                ChangeJobClientModeTo(JobServer.ClientCommunication.HostInfo_cls.ClientMode.Automatic)
 
             Case "TestMode"
                 ChangeJobClientModeTo(JobServer.ClientCommunication.HostInfo_cls.ClientMode.Debug)
 
             Case "StopMode"
-                ChangeJobClientModeTo(JobServer.ClientCommunication.HostInfo_cls.ClientMode.StopMode)
+                ChangeJobClientModeTo(JobServer.ClientCommunication.HostInfo_cls.ClientMode.Stand)
 
             Case "Debugging"
                 MsgBox("Debugging Form is not available yet!")
@@ -300,10 +300,10 @@ Public Class WinFormsGUI
     Public Event OUT_ReconnectNowToJobServer() Implements IUserInterface.OUT_ReconnectNowToJobServer
     Public Event OUT_RequestOpenExplorerWithDataFolder(ByVal FolderName As String) Implements IUserInterface.OUT_RequestOpenExplorerWithDataFolder
 
-    Public Event OUT_CancelSystemRebootRequest(ByVal RebootCancelReason As String) Implements IUserInterface.OUT_CancelSystemRebootRequest
+    Public Event OUT_CancelSystemRebootRequest() Implements IUserInterface.OUT_CancelSystemRebootRequest
 
 
-    Public Sub IN_CurrentExecutingJobsReport(CurrentExecutingJobs() As JobServer.ClientCommunication.ExecutingJobInfo_cls) Implements IUserInterface.IN_CurrentExecutingJobsReport
+    Public Sub IN_CurrentExecutingJobsReport(CurrentExecutingJobs() As JobServer.ClientCommunication.ExecutingJobInfo_cls, CurrentWaitingForExecutionJobs() As JobServer.ClientCommunication.ExecutingJobInfo_cls) Implements IUserInterface.IN_CurrentExecutingJobsReport
 
     End Sub
 
@@ -316,6 +316,9 @@ Public Class WinFormsGUI
     Public Sub IN_PreviousJobClientModeReport() Implements IUserInterface.IN_PreviousJobClientModeReport
     End Sub
 
-    Public Event OUT_PreviousJobClientModeReport() Implements IUserInterface.OUT_PreviousJobClientModeReport
+    Public Sub SetWindowTitleAndBackgroundColor() Implements IUserInterface.SetWindowTitleAndBackgroundColor
+    End Sub
+
+    Public Event OUT_PreviousJobClientModeReport(ByVal PreviousJobClientMode As Nullable(Of JobServer.ClientCommunication.HostInfo_cls.ClientMode)) Implements IUserInterface.OUT_PreviousJobClientModeReport
 
 End Class

@@ -302,7 +302,7 @@ Public Class SingleInstanceLock
     Private Const LockPipeNamePrefix = "Global\PLMJobClient_SingleInstanceLock"
 
     Private ReadOnly lockStream As System.IO.Pipes.NamedPipeServerStream = Nothing
-    Private ReadOnly lockFile As IO.FileStream = Nothing
+    Private lockFile As IO.FileStream = Nothing
 
     Private Sub New(lockNameSuffix As String)
         Dim lockNameSuffixFinal As String
@@ -330,7 +330,7 @@ Public Class SingleInstanceLock
 
     Public Sub Dispose() Implements IDisposable.Dispose
         lockStream?.Dispose()
-        lockFile?.Dispose()
+        Threading.Interlocked.Exchange(lockFile, Nothing)?.Dispose()
     End Sub
 
 
