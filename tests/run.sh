@@ -3,7 +3,7 @@
 set -euo pipefail
 cd "$(dirname "$0")/.."
 dotnet build JobClient.slnx -nologo -v q
-export PATH="$PWD/stubs/bin:$PATH"
+export PATH="$PWD/stubs/os-programs:$PATH"
 TMPDIR="$(mktemp -d)"
 export TMPDIR
 runner="$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)"
