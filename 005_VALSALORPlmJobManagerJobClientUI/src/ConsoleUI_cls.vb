@@ -251,6 +251,8 @@ Public Class ConsoleUI_cls
     Private Sub CloseDebugger()
         If Debugger IsNot Nothing Then
             Log.Debug("Closing Debugger")
+            ' Closed first, so that its log rule is gone before the thread ends.
+            Debugger.Close()
             Debugger = Nothing
             DebuggerThread.Join(5)
             DebuggerThread.Abort()
