@@ -119,6 +119,8 @@ Public Class ConsoleTests
                                       End Sub)
             Assert.True(WaitFor(Function() debugger IsNot Nothing))
             Assert.True(WaitFor(Function() debugger.IsVisible))
+            ' the window's Load adds its log rule
+            Assert.True(WaitFor(Function() NLog.LogManager.Configuration.LoggingRules.ToList.Any(Function(r) r.Targets.Any(Function(t) t.Name = VALSALOR.PlmJobManager.JobClient.UI.Debugger.LogTargetName))))
             NLog.LogManager.GetLogger("test").Warn("line for the debugger")
             Dim list = DirectCast(GetType(UI.Debugger).GetProperty("DebugList", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(debugger), ListView)
             Assert.True(WaitFor(Function() CBool(debugger.Invoke(Function() list.Items.Cast(Of ListViewItem).Any(Function(i) i.SubItems.Count > 4 AndAlso i.SubItems(4).Text = "line for the debugger")))))

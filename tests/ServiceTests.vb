@@ -50,8 +50,11 @@ Public Class ServiceTests
         AddJob("service", "echo hello from the service")
         Dim service As New TestService
         service.Start()
-        Assert.True(WaitFor(Function() File.Exists(Path.Combine(ServerFolder, "results", "service_JobLog.zip"))))
-        service.StopService()
+        Try
+            Assert.True(WaitFor(Function() File.Exists(Path.Combine(ServerFolder, "results", "service_JobLog.zip"))))
+        Finally
+            service.StopService()
+        End Try
         Assert.False(service.WorkerRunning)
     End Sub
 

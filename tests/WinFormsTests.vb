@@ -41,6 +41,8 @@ Public Class WinFormsTests
             Assert.True(running.Wait(10000))
         Finally
             If Not running.IsCompleted AndAlso gui IsNot Nothing Then gui.BeginInvoke(Sub() gui.Close())
+            ' The log lines of later tests go to a console UI again, not to the ended window's thread.
+            Build(New TestConsoleUI).Dispose()
         End Try
     End Sub
 
