@@ -118,32 +118,39 @@ Namespace JobManagerCSLib.HostSystemUsage
         [Error]
     End Enum
 
-    Public Class HostCPUUtilizationResult_cls
-        Public Status As HostCPUUtilizationResultEnum
+    ''' <summary>
+    ''' A usage value in percent against its settings; the status enums share their values.
+    ''' </summary>
+    Public MustInherit Class HostUsageResult_cls(Of TStatus As Structure)
+        Public Status As TStatus
         Public Percent As Double
+        Private ReadOnly ValueName As String
 
-        Public Sub New(settings As HostCPUUtilizationSettings_cls, percent As Double)
+        Protected Sub New(settings As HostUsageSettings_cls, percent As Double, valueName As String)
             Me.Percent = percent
-            Status = CType(settings.Evaluate(percent), HostCPUUtilizationResultEnum)
+            Me.ValueName = valueName
+            Status = DirectCast([Enum].ToObject(GetType(TStatus), settings.Evaluate(percent)), TStatus)
         End Sub
 
         Public Function ResultStringGet() As String
-            Return If(Status = HostCPUUtilizationResultEnum.NotAvailable, "not available", $"{Status}: {Percent:0.0}% CPU utilization")
+            Return If(Percent < 0, "not available", $"{Status}: {Percent:0.0}% {ValueName}")
         End Function
     End Class
 
+    Public Class HostCPUUtilizationResult_cls
+        Inherits HostUsageResult_cls(Of HostCPUUtilizationResultEnum)
+
+        Public Sub New(settings As HostCPUUtilizationSettings_cls, percent As Double)
+            MyBase.New(settings, percent, "CPU utilization")
+        End Sub
+    End Class
+
     Public Class HostMemoryUsageResult_cls
-        Public Status As HostMemoryUsageResultEnum
-        Public Percent As Double
+        Inherits HostUsageResult_cls(Of HostMemoryUsageResultEnum)
 
         Public Sub New(settings As HostMemoryUsageSettings_cls, percent As Double)
-            Me.Percent = percent
-            Status = CType(settings.Evaluate(percent), HostMemoryUsageResultEnum)
+            MyBase.New(settings, percent, "memory used")
         End Sub
-
-        Public Function ResultStringGet() As String
-            Return If(Status = HostMemoryUsageResultEnum.NotAvailable, "not available", $"{Status}: {Percent:0.0}% memory used")
-        End Function
     End Class
 
 End Namespace

@@ -57,7 +57,7 @@ Namespace VALSALOR.PlmJobManager.JobServer.SettingsManager
         Public ReadOnly Property ServerSettingsXML As String = Arg("ServerSettingsXML")
         Public ReadOnly Property ServerSettingsXML_DPNE As String = Arg("ServerSettingsXML_DPNE")
         Public ReadOnly Property ClientSettingsXML_DPNE As String = Arg("ClientSettingsXML_DPNE")
-        Public ReadOnly Property JobClient_ForcePLMPerfMode As Boolean = Values.ContainsKey("JobClient_ForcePLMPerfMode") AndAlso Arg("JobClient_ForcePLMPerfMode") <> "False"
+        Public ReadOnly Property JobClient_ForcePLMPerfMode As Boolean = Arg("JobClient_ForcePLMPerfMode", "False") <> "False"
         Public ReadOnly Property PLMPerf_Root_DP As String = Arg("PLMPerf_Root_DP")
         Public ReadOnly Property PLMPerf_ProfileName As String = Arg("PLMPerf_ProfileName")
         Public ReadOnly Property PLMPerf_ServerNameOrIP As String = Arg("PLMPerf_ServerNameOrIP")
