@@ -27,6 +27,24 @@ Public Class ConnectorTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A job that ends while the connection that handed it out still runs goes back at once, not
+    ''' after the server's wait.
+    ''' </summary>
+    <Fact>
+    Public Sub JobEndedDuringTheConnectionGoesBackBeforeTheServersWait()
+        StartStandIn(wait:=60)
+        Try
+            AddJob("quick", "", "no_such_program_xyz")
+            Dim ui As New TestConsoleUI
+            Using Build(ui)
+                Assert.True(WaitFor(Function() File.Exists(Path.Combine(ServerFolder, "results", "quick_JobLog.zip"))))
+            End Using
+        Finally
+            StartStandIn()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ServerMessageModeAndResourcesReachTheClient()
         StartStandIn()

@@ -65,15 +65,17 @@ Public Class ExecuterTests
     End Sub
 
     ''' <summary>
-    ''' A job folder whose process still runs is joined at each start, also after Ctrl-Q; one whose
-    ''' process is gone is not.
+    ''' Job folders whose processes still run are joined at each start, also after Ctrl-Q; one whose
+    ''' process is gone is not. The running jobs are numbered 1 to their count.
     ''' </summary>
     <Fact>
     Public Sub StillRunningJobIsFoundAgainAndFinished()
         CleanDataFolder()
-        Dim running = Process.Start("sleep", "30")
-        Directory.CreateDirectory(Path.Combine(Paths.Appl_Data_DP.FullName, "running"))
-        Call New JobProcessInfo(running).WriteToFile(New DirectoryInfo(Path.Combine(Paths.Appl_Data_DP.FullName, "running")))
+        Dim running = {"running", "second"}.ToDictionary(Function(name) name, Function(name) Process.Start("sleep", "30"))
+        For Each job In running
+            Directory.CreateDirectory(Path.Combine(Paths.Appl_Data_DP.FullName, job.Key))
+            Call New JobProcessInfo(job.Value).WriteToFile(New DirectoryInfo(Path.Combine(Paths.Appl_Data_DP.FullName, job.Key)))
+        Next
         Dim gone = Process.Start("sleep", "0.1")
         Dim goneInfo As New JobProcessInfo(gone)
         gone.WaitForExit()
@@ -82,16 +84,21 @@ Public Class ExecuterTests
 
         Dim ui As New TestConsoleUI
         Using Build(ui, cleanDataFolder:=False)
-            Assert.True(WaitFor(Function() ui.Reports.Any(Function(r) r.JobInformationTyp = JobInformationType.ExecutionJoined)))
-            Assert.Equal("running", ui.Jobs.CurrentExecutingJobs.Single.Name)
+            Assert.True(WaitFor(Function() ui.Reports.Where(Function(r) r.JobInformationTyp = JobInformationType.ExecutionJoined).Count = 2))
+            Assert.Equal({"running", "second"}, ui.Jobs.CurrentExecutingJobs.Select(Function(j) j.Name).OrderBy(Function(n) n))
         End Using
-        Assert.False(running.HasExited)
+        Assert.False(running.Values.Any(Function(p) p.HasExited))
 
         Dim ui2 As New TestConsoleUI
         Using Build(ui2, cleanDataFolder:=False)
-            Assert.True(WaitFor(Function() ui2.Reports.Any(Function(r) r.JobInformationTyp = JobInformationType.ExecutionJoined)))
-            running.Kill()
-            Assert.True(WaitFor(Function() ui2.Reports.Any(Function(r) r.JobInformationTyp = JobInformationType.ExecutingFinished)))
+            Assert.True(WaitFor(Function() ui2.Reports.Where(Function(r) r.JobInformationTyp = JobInformationType.ExecutionJoined).Count = 2))
+            ' the job numbered 1 ends: the other one becomes J:1/of:1
+            Dim first = ui2.Jobs.CurrentExecutingJobs.Single(Function(j) j.JobNumber = 1).Name
+            running(first).Kill()
+            Assert.True(WaitFor(Function() ui2.Jobs.CurrentExecutingJobs.Length = 1))
+            Assert.Equal(1, ui2.Jobs.CurrentExecutingJobs.Single.JobNumber)
+            running(If(first = "running", "second", "running")).Kill()
+            Assert.True(WaitFor(Function() ui2.Reports.Where(Function(r) r.JobInformationTyp = JobInformationType.ExecutingFinished).Count = 2))
             ' packed for the way back, and sent already where the stand-in runs
             Assert.True(WaitFor(Function() File.Exists(Path.Combine(Paths.Appl_BackToServer_DP.FullName, "running_JobLog.zip")) OrElse File.Exists(Path.Combine(ServerFolder, "results", "running_JobLog.zip"))))
             Assert.DoesNotContain(ui2.Reports, Function(r) r.ExecutingJob.JobPaketName = "gone")

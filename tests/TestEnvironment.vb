@@ -21,6 +21,7 @@ Public Module TestEnvironment
     Public ReadOnly Args As ReadOnlyCollection(Of String) = Array.AsReadOnly({"/ServerSettingsXML_DPNE", WriteSettings(Path.Combine(Root, "JobServerSettings.xml"), StandInPort)})
     Public ReadOnly StandInOutput As New ConcurrentQueue(Of String)
     Private StandIn As Process
+    Private StandInWait As Integer
 
     Public Function WriteSettings(file As String, port As Integer, Optional extra As String = "") As String
         Directory.CreateDirectory(Path.GetDirectoryName(file))
@@ -40,20 +41,24 @@ Public Module TestEnvironment
     End Function
 
     ''' <summary>
-    ''' Starts the stand-in once; its output lines are kept in StandInOutput.
+    ''' Starts the stand-in once, again where another wait is asked for; its output lines are kept in
+    ''' StandInOutput.
     ''' </summary>
-    Public Sub StartStandIn()
-        If StandIn IsNot Nothing Then Return
-        StandIn = StartProgram("JobServer.exe", $"/Port {StandInPort} /Folder ""{ServerFolder}"" /Wait 1")
+    Public Sub StartStandIn(Optional wait As Integer = 1)
+        If StandIn IsNot Nothing AndAlso StandInWait = wait Then Return
+        If StandIn IsNot Nothing Then StandIn.Kill() : StandIn.WaitForExit()
+        Dim started = StandInOutput.Where(Function(l) l.Contains("JobServer stand-in on")).Count
+        StandInWait = wait
+        StandIn = StartProgram("JobServer.exe", $"/Port {StandInPort} /Folder ""{ServerFolder}"" /Wait {wait}")
         AddHandler StandIn.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then StandInOutput.Enqueue(e.Data)
         StandIn.BeginOutputReadLine()
-        Assert.True(WaitFor(Function() StandInOutput.Any(Function(l) l.Contains("JobServer stand-in on"))))
+        Assert.True(WaitFor(Function() StandInOutput.Where(Function(l) l.Contains("JobServer stand-in on")).Count > started))
     End Sub
 
-    Public Sub AddJob(name As String, script As String)
+    Public Sub AddJob(name As String, script As String, Optional program As String = "sh")
         Dim folder = Path.Combine(ServerFolder, "jobs", name)
         Directory.CreateDirectory(folder)
-        IO.File.WriteAllText(Path.Combine(folder, "_command.txt"), "sh" & vbLf & "run.sh")
+        IO.File.WriteAllText(Path.Combine(folder, "_command.txt"), program & vbLf & "run.sh")
         IO.File.WriteAllText(Path.Combine(folder, "run.sh"), script)
     End Sub
 

@@ -24,8 +24,10 @@ Public Class Application_cls
     ''' Jobs by JobPaketName; Started is Nothing while a job waits for its execution.
     ''' </summary>
     Private ReadOnly Jobs As New Dictionary(Of String, (Info As ExecutingJobInfo_cls, Started As Date?))
-    Private JobNumberLast As Integer
 
+    ''' <summary>
+    ''' Date.MaxValue while a connection runs; Date.MinValue when the next connection is due at once.
+    ''' </summary>
     Private NextConnection As Date = Date.MinValue
     Private Connecting As Boolean
     Private RebootStarted As Boolean
@@ -69,6 +71,7 @@ Public Class Application_cls
                 CheckFinishPauseReboot()
                 If Not EndRequested AndAlso IsConnectingMode(Mode) AndAlso Not Connecting AndAlso Date.Now >= NextConnection Then
                     Connecting = True
+                    NextConnection = Date.MaxValue
                     RaiseEvent OUT_ConnectToJobServer(Nothing)
                 End If
             Catch ex As Exception
@@ -169,8 +172,7 @@ Public Class Application_cls
 
     Private Sub AddJob(name As String, started As Date?)
         SyncLock Jobs
-            JobNumberLast += 1
-            Jobs(name) = (New ExecutingJobInfo_cls With {.JobNumber = JobNumberLast, .Name = name}, started)
+            Jobs(name) = (New ExecutingJobInfo_cls With {.Name = name}, started)
         End SyncLock
     End Sub
 
@@ -199,7 +201,10 @@ Public Class Application_cls
     Public Sub IN_CurrentExecutingJobsRequest() Implements IApplication_cls.IN_CurrentExecutingJobsRequest
         Dim running, waiting As ExecutingJobInfo_cls()
         SyncLock Jobs
+            Dim number = 0
             For Each job In Jobs.Values.Where(Function(j) j.Started.HasValue)
+                number += 1
+                job.Info.JobNumber = number
                 job.Info.RunTime = Date.Now - job.Started.Value
             Next
             running = Jobs.Values.Where(Function(j) j.Started.HasValue).Select(Function(j) j.Info).ToArray
@@ -213,11 +218,12 @@ Public Class Application_cls
     End Sub
 
     ''' <summary>
-    ''' The next connection waits as long as the server asked for, else as the settings say.
+    ''' The next connection waits as long as the server asked for, else as the settings say, unless
+    ''' a finished job or a reconnect request made it due at once while the connection ran.
     ''' </summary>
     Public Sub IN_ConnectionClosed(ConnectionClosedInfo As ConnectionClosedInfo) Implements IApplication_cls.IN_ConnectionClosed
         Dim wait = If(ConnectionClosedInfo.WaitForNextServerConnection > TimeSpan.Zero, ConnectionClosedInfo.WaitForNextServerConnection, Settings.Timeouts.WaitForNextServerConnection)
-        NextConnection = Date.Now + wait
+        If NextConnection <> Date.MinValue Then NextConnection = Date.Now + wait
         Dim level = If(ConnectionClosedInfo.Reason = ConnectionClosedReason.Normal, LogLevel.Debug, LogLevel.Info)
         Log.Log(level, "JobServer connection closed: {0}, next connection at {1:T}", ConnectionClosedInfo, NextConnection)
         If ConnectionClosedInfo.RequestedSystemReboot Then SetMode(HostInfo_cls.ClientMode.SetToReboot)
