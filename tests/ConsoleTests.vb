@@ -106,25 +106,50 @@ Public Class ConsoleTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The window opened as Ctrl-D opens it, or Nothing when none other than the previous one opens.
+    ''' </summary>
+    Private Function OpenedDebugger(previous As UI.Debugger) As UI.Debugger
+        Dim debugger As UI.Debugger = Nothing
+        If WaitFor(Function()
+                       debugger = TryCast(UI.Debugger.CurrentDebugger, UI.Debugger)
+                       Return debugger IsNot Nothing AndAlso debugger IsNot previous AndAlso debugger.IsVisible
+                   End Function, 10) Then Return debugger
+        Return Nothing
+    End Function
+
     <Fact>
-    Public Sub DebuggerWindowListsLogLines()
+    Public Sub DebuggerWindowListsLogLinesAndOpensAgainAfterClosing()
         Dim ui As New TestConsoleUI
         Using Build(ui)
             ' no connections: the window's log rule sees only the lines of this test
             ui.ChangeJobClientModeTo(Mode.Stand)
-            Dim debugger As UI.Debugger = Nothing
-            Dim window = UiThread.Run(Sub()
-                                          debugger = DirectCast(VALSALOR.Tools.JF_Unity.GetUnityContainer.Resolve(GetType(IDebugger)), UI.Debugger)
-                                          debugger.Run()
-                                      End Sub)
-            Assert.True(WaitFor(Function() debugger IsNot Nothing))
-            Assert.True(WaitFor(Function() debugger.IsVisible))
+            Dim window = UiThread.Run(AddressOf ui.PressCtrlD)
+            Dim debugger = OpenedDebugger(TryCast(VALSALOR.PlmJobManager.JobClient.UI.Debugger.CurrentDebugger, UI.Debugger))
+            Assert.NotNull(debugger)
             ' the window's Load adds its log rule
             Assert.True(WaitFor(Function() NLog.LogManager.Configuration.LoggingRules.ToList.Any(Function(r) r.Targets.Any(Function(t) t.Name = VALSALOR.PlmJobManager.JobClient.UI.Debugger.LogTargetName))))
-            NLog.LogManager.GetLogger("test").Warn("line for the debugger")
             Dim list = DirectCast(GetType(UI.Debugger).GetProperty("DebugList", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(debugger), ListView)
-            Assert.True(WaitFor(Function() CBool(debugger.Invoke(Function() list.Items.Cast(Of ListViewItem).Any(Function(i) i.SubItems.Count > 4 AndAlso i.SubItems(4).Text = "line for the debugger")))))
+            Dim listed = Function(line As String) WaitFor(Function() CBool(debugger.Invoke(Function() list.Items.Cast(Of ListViewItem).Any(Function(i) i.SubItems.Count > 4 AndAlso i.SubItems(4).Text = line))))
+            NLog.LogManager.GetLogger("test").Warn("line for the debugger")
+            Assert.True(listed("line for the debugger"))
+
+            ' a worker logs while the window's own thread logs too
+            Dim bothLogged = debugger.BeginInvoke(Sub()
+                                                      Call New Thread(Sub() NLog.LogManager.GetLogger("test").Warn("line from a worker")).Start()
+                                                      Thread.Sleep(500)
+                                                      NLog.LogManager.GetLogger("test").Warn("line from the window")
+                                                  End Sub)
+            Assert.True(bothLogged.AsyncWaitHandle.WaitOne(5000), "window thread blocked")
+            Assert.True(listed("line from a worker"))
+
             debugger.Invoke(Sub() debugger.Close())
+            Assert.True(window.Wait(5000))
+
+            window = UiThread.Run(AddressOf ui.PressCtrlD)
+            Dim second = OpenedDebugger(debugger)
+            Assert.NotNull(second)
+            second.Invoke(Sub() second.Close())
             Assert.True(window.Wait(5000))
         End Using
     End Sub

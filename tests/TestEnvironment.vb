@@ -175,6 +175,13 @@ Public Class TestConsoleUI
     Public Sub PressC()
         RaiseEvent_OUT_CancelSystemRebootRequest()
     End Sub
+
+    ''' <summary>
+    ''' What Ctrl-D runs on its own thread: the Debugger window, until it is closed.
+    ''' </summary>
+    Public Sub PressCtrlD()
+        GetType(ConsoleUI_cls).GetMethod("RunDebuggerThreaded", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Me, Nothing)
+    End Sub
 End Class
 
 Public Module Services

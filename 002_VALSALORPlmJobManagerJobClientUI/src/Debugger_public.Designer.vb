@@ -244,7 +244,7 @@ Partial Class Debugger
         '
         'SaveFileDialog
         '
-        Me.SaveFileDialog.DefaultExt = "cml"
+        Me.SaveFileDialog.DefaultExt = "xml"
         Me.SaveFileDialog.Filter = "XML-Serialisiert|*.xml|Text Logfile|*.log"
         '
         'LoadButton

@@ -154,9 +154,9 @@ Partial Public Class Debugger
 
     Public Overloads Sub WriteDebugLine(ByVal level As String, ByVal threadId As String, ByVal thread As String, ByVal message As String, ByVal exception As String, ByVal callsite As String) Implements IDebugger.WriteDebugLine
         If Me.InvokeRequired Then
-            ' Invoke is synchronous, so the logging thread waits until the UI thread has added the
-            ' row.
-            Me.Invoke(New WriteDebugLineDelegate(AddressOf Me.WriteDebugLine), New Object() {level, threadId, thread, message, exception, callsite})
+            ' BeginInvoke does not wait for the UI thread, so the logging thread leaves NLog's
+            ' target lock at once and the UI thread can log meanwhile without a deadlock.
+            Me.BeginInvoke(New WriteDebugLineDelegate(AddressOf Me.WriteDebugLine), New Object() {level, threadId, thread, message, exception, callsite})
 
         Else
             ' The ID is one more than the number of raw items, so it restarts at 1 after Clear.

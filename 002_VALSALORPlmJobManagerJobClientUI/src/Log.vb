@@ -77,7 +77,7 @@ Public Class RawLogItem_cls
         sb.Append(Me.message).Append(" "c)
         ' Exception lines are appended without line breaks, so each item stays on one text
         ' line.
-        Dim exceptions As String() = Me.exception.Split(New String() {vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Dim exceptions As String() = Me.exception.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
         For Each ex As String In exceptions
             sb.Append(" "c, 47).Append("EXCEPTION ").Append(ex)
         Next

@@ -37,7 +37,7 @@ Public MustInherit Class UserInterfaceBase_cls
 
     Message = $"Unexpected exception within UI main loop: {ex.Message}"
     IN_Message(New UIMessage_cls(NLog.LogLevel.Fatal.ToString(), Message))
-    Message &= $"Unexpected exception within UI main loop: {System.Environment.NewLine}{ex}"
+    Message = $"Unexpected exception within UI main loop: {System.Environment.NewLine}{ex}"
     Log.Fatal(ex, Message)
 
     'Pause for 10 seconds if exceptions are encountered twice within 10 seconds

@@ -114,7 +114,7 @@ Public Class ServiceUI_cls
         Dim eventtype As System.Nullable(Of System.Diagnostics.EventLogEntryType) = Nothing
 
         If lvl = NLog.LogLevel.Warn Then eventtype = Diagnostics.EventLogEntryType.Warning
-        If lvl = NLog.LogLevel.Error Then eventtype = Diagnostics.EventLogEntryType.Warning
+        If lvl = NLog.LogLevel.Error Then eventtype = Diagnostics.EventLogEntryType.[Error]
         If lvl = NLog.LogLevel.Fatal Then eventtype = Diagnostics.EventLogEntryType.[Error]
         If eventtype.HasValue Then
             Dim txt = message.message

@@ -80,12 +80,15 @@ Public Class WinFormsGUI
 
         ' Any information type not listed here is ignored.
         Select Case ExecutingJobInformation.JobInformationTyp
-            ' Both information types open a tab and write the same two lines to it.
+            ' Both information types open a tab; only a joined, still running job gets the two
+            ' lines that no progress will follow.
             Case JobClient.Core.JobExecuting.JobInformationType.ExecutionStarted, _
                  JobClient.Core.JobExecuting.JobInformationType.ExecutionJoined
                 AddExecutingJob(ExecutingJobInformation)
-                WriteLineToExecutingJob(ExecutingJobInformation, String.Format("Found still running JobProcess: {0}", ExecutingJobInformation.ExecutingJob.JobPaketName))
-                WriteLineToExecutingJob(ExecutingJobInformation, String.Format("You will not see any progress of this running job."))
+                If ExecutingJobInformation.JobInformationTyp = JobClient.Core.JobExecuting.JobInformationType.ExecutionJoined Then
+                    WriteLineToExecutingJob(ExecutingJobInformation, String.Format("Found still running JobProcess: {0}", ExecutingJobInformation.ExecutingJob.JobPaketName))
+                    WriteLineToExecutingJob(ExecutingJobInformation, String.Format("You will not see any progress of this running job."))
+                End If
 
 
             Case JobClient.Core.JobExecuting.JobInformationType.StandardOutputData, _

@@ -231,11 +231,12 @@ Public Class ConsoleUI_cls
     End Sub
 
     ''' <summary>
-    ''' Each call starts a new thread. A form shown on it needs a single-threaded apartment, and the
-    ''' apartment state must be set before Start, because SetApartmentState throws once the thread
-    ''' is running.
+    ''' Each call starts a new thread, unless the thread of an open debugger window still runs. A
+    ''' form shown on it needs a single-threaded apartment, and the apartment state must be set
+    ''' before Start, because SetApartmentState throws once the thread is running.
     ''' </summary>
     Private Sub RunDebugger()
+        If DebuggerThread IsNot Nothing AndAlso DebuggerThread.IsAlive Then Return
         DebuggerThread = New Threading.Thread(AddressOf RunDebuggerThreaded)
         Log.Debug("Starting Debugger in separate Thread")
         DebuggerThread.SetApartmentState(Threading.ApartmentState.STA)
@@ -261,7 +262,7 @@ Public Class ConsoleUI_cls
 
     Private Sub RunDebuggerThreaded()
         ' Only one debugger form is allowed at a time. If Debugger is already set, the new thread
-        ' ends at once without showing anything.
+        ' ends at once without showing anything. It is cleared when the form's Run returns.
         If Debugger Is Nothing Then
             Log.Debug("Starting Debugger Form")
             Debugger = CType(VALSALOR.Tools.JF_Unity.GetUnityContainer().Resolve(GetType(IDebugger), Nothing, New Unity.Resolution.ResolverOverride() {New Unity.Resolution.ParameterOverride("", "")}), IDebugger)
@@ -269,6 +270,7 @@ Public Class ConsoleUI_cls
             ' The closing message is printed only after Run returns. Until then this thread stays
             ' busy with the form.
             Debugger.Run()
+            Debugger = Nothing
             PrintLocalMessageWithTimeStamp("Debugger was closed")
         End If
     End Sub
@@ -286,15 +288,16 @@ Public Class ConsoleUI_cls
         ' transfer progress dots and later text continue on the same line.
         Console.WriteLine("")
         ' Levels are compared by their NLog names as strings. Warn shows in cyan, Error and Fatal
-        ' in red, and any other level in the current color.
+        ' in red, and any other level in the current color, which the colored ones give back.
+        Dim modeColor As ConsoleColor = Console.ForegroundColor
         If message.level = NLog.LogLevel.Warn.ToString Then
             Console.ForegroundColor = ConsoleColor.Cyan
             Console.Write(message.message)
-            Console.ResetColor()
+            Console.ForegroundColor = modeColor
         ElseIf message.level = NLog.LogLevel.Error.ToString Or message.level = NLog.LogLevel.Fatal.ToString Then
             Console.ForegroundColor = ConsoleColor.Red
             Console.Write(message.message)
-            Console.ResetColor()
+            Console.ForegroundColor = modeColor
         Else
             Console.Write(message.message)
         End If

@@ -120,7 +120,7 @@ Public Class JobClientService
       Select Case command
          Case 128
             EventLogSafeWriteEntry($"Received custom command #{command}, requesting service finish-and-quit.", EventLogEntryType.Warning)
-            ServiceUI_obj.RequestFinishAndQuit()
+            ServiceUI_obj?.RequestFinishAndQuit()
 
          Case Else
             EventLogSafeWriteEntry($"Received unknown custom command #{command}, ignoring command.", EventLogEntryType.Warning)
@@ -196,13 +196,20 @@ Public Class JobClientService
             Task.Run(Sub() Me.Stop())
          End Using
       Catch ex As Exception
+         ' True when BuildAndRun had succeeded, so OnStart has returned and will not read the field.
+         Dim startedBefore As Boolean = WorkerThreadIsRunning
          ' State is cleared before the exception is stored, so OnStart never sees the exception
          ' together with a running flag.
          ServiceUI_obj = Nothing
          WorkerThreadIsRunning = False
          ' Stored rather than rethrown, because an unhandled exception on a thread ends the
-         ' process; only OnStart reads this field.
+         ' process; OnStart reads this field while it waits for the start.
          WorkerThreadException = ex
+         If startedBefore Then
+            ' After the start nobody reads the field: log the failure and stop the service.
+            EventLogSafeWriteEntry($"Worker thread failed:{vbCrLf}{ex}", EventLogEntryType.Error)
+            Task.Run(Sub() Me.Stop())
+         End If
          Return
       End Try
       ServiceUI_obj = Nothing

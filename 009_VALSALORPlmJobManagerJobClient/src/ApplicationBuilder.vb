@@ -183,24 +183,25 @@ Public Class ApplicationBuilder
 
 
             Debug_NLog.Debug(String.Format("ExecuteOnStart: {0} {1}", executeOnStart, executeOnStartArguments))
-            Dim ProcessExecuteOnStart = Process.Start(psi)
-            ' Process.Start can return Nothing when no new process is started, so this case is
-            ' also reported as a failure.
-            If ProcessExecuteOnStart Is Nothing Then
-                Throw New Exception("Process failed to start.")
-            End If
+            Using ProcessExecuteOnStart = Process.Start(psi)
+                ' Process.Start can return Nothing when no new process is started, so this case is
+                ' also reported as a failure.
+                If ProcessExecuteOnStart Is Nothing Then
+                    Throw New Exception("Process failed to start.")
+                End If
 
-            Debug_NLog.Debug(String.Format("Waiting for process id {0} exit (max. 60 seconds)... ", ProcessExecuteOnStart.Id))
+                Debug_NLog.Debug(String.Format("Waiting for process id {0} exit (max. 60 seconds)... ", ProcessExecuteOnStart.Id))
 
-            ' Waits at most 60 * 1000 = 60000 ms; on timeout the process is killed and the
-            ' exception is logged by TryExecuteOnStart.
-            If (Not ProcessExecuteOnStart.WaitForExit(60 * 1000)) Then
-                ProcessExecuteOnStart.Kill()
-                Throw New Exception("Timeout. Killed process.")
-            End If
+                ' Waits at most 60 * 1000 = 60000 ms; on timeout the process is killed and the
+                ' exception is logged by TryExecuteOnStart.
+                If (Not ProcessExecuteOnStart.WaitForExit(60 * 1000)) Then
+                    ProcessExecuteOnStart.Kill()
+                    Throw New Exception("Timeout. Killed process.")
+                End If
 
-            ' The exit code is only logged; a nonzero code is not treated as a failure.
-            Debug_NLog.Debug(String.Format("Process exited with exit code {0}.", ProcessExecuteOnStart.ExitCode))
+                ' The exit code is only logged; a nonzero code is not treated as a failure.
+                Debug_NLog.Debug(String.Format("Process exited with exit code {0}.", ProcessExecuteOnStart.ExitCode))
+            End Using
 
         End If
 
