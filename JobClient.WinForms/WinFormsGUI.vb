@@ -108,7 +108,7 @@ Public Class WinFormsGUI
         Console.WriteLine()
         Console.WriteLine("Window Mode set to : {0}", NewWindowMode.ToString)
     End Sub
-    Private Event OUT_RequestDefaultWindowModeChanged(ByVal NewWindowMode As JobServer.ClientCommunication.JobToExecute_cls.WindowMode) Implements IUserInterface.OUT_RequestDefaultWindowModeChange
+    Private Event OUT_RequestDefaultWindowModeChange(ByVal NewWindowMode As JobServer.ClientCommunication.JobToExecute_cls.WindowMode) Implements IUserInterface.OUT_RequestDefaultWindowModeChange
 
 
 #Region "JobClient work mode  things"
@@ -137,7 +137,7 @@ Public Class WinFormsGUI
         Me.HostInfo_obj = HostInfo_obj
     End Sub
 
-    Private Event OUT_HostDrivesInfosRequest() Implements IUserInterface.OUT_HostInfosRequest
+    Private Event OUT_HostInfosRequest() Implements IUserInterface.OUT_HostInfosRequest
 
 
     Private HostDriveSettings_obj As JobManagerCSLib.HostDrive.HostDriveSettings_cls = Nothing
@@ -207,15 +207,15 @@ Public Class WinFormsGUI
     Private Sub AddExecutingJob(ByVal ExecutingJobInformation As Core.JobExecuting.ExecutingJobInformation_cls)
 
         Dim myJobForm As JobExecuteForm
-        Dim myJObOutStream As IO.StreamWriter = Nothing
+        Dim myJobOutStream As IO.StreamWriter = Nothing
 
         ' StandardInput may only be read when input is redirected. Otherwise the tab gets Nothing
         ' as its input stream.
         If ExecutingJobInformation.Process.StartInfo.RedirectStandardInput = True Then
-            myJObOutStream = ExecutingJobInformation.Process.StandardInput
+            myJobOutStream = ExecutingJobInformation.Process.StandardInput
         End If
 
-        myJobForm = New JobExecuteForm(myJObOutStream)
+        myJobForm = New JobExecuteForm(myJobOutStream)
 
         myJobForm.Name = "JobExecuteForm_" & ExecutingJobInformation.ExecutingJob.JobPaketName
         myJobForm.Text = ExecutingJobInformation.ExecutingJob.JobPaketName

@@ -7,7 +7,7 @@ Module DllImport_Functions
   ''' Unicode marshals the strings as UTF-16.
   ''' </summary>
   <DllImport("user32.dll", CharSet:=CharSet.Unicode, EntryPoint:="MessageBox")>
-  Public Function MessageBox(ByVal hwnd As IntPtr, ByVal t As String, ByVal caption As String, ByVal t2 As UInteger) As Integer
+  Public Function MessageBox(ByVal hwnd As IntPtr, ByVal text As String, ByVal caption As String, ByVal type As UInteger) As Integer
   End Function
 
   <DllImport("Kernel32.dll", EntryPoint:="SetConsoleIcon")>

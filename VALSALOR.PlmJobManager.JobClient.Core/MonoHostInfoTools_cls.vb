@@ -41,30 +41,30 @@ Public Class MonoHostInfoTools_cls
 
 	Public Function GetCpuCoreCountAll() As Integer Implements IHostInfoTools_cls.GetCpuCoreCountAll
 		' 0 means not yet read. A failure result of -1 is also kept, so it is never retried.
-		Static _logicalProcessoreCount As Integer = 0
-		If _logicalProcessoreCount = 0 Then
+		Static _logicalProcessorCount As Integer = 0
+		If _logicalProcessorCount = 0 Then
 			Try
-				_logicalProcessoreCount = System.Environment.ProcessorCount
+				_logicalProcessorCount = System.Environment.ProcessorCount
 			Catch ex As Exception
-				_logicalProcessoreCount = -1
+				_logicalProcessorCount = -1
 			End Try
 		End If
-		Return _logicalProcessoreCount
+		Return _logicalProcessorCount
 	End Function
 
 	Public Function GetPhysicalProcessorCount() As Integer Implements IHostInfoTools_cls.GetPhysicalProcessorCount
 		' Queried on every call. If there are several rows, the last one wins. On failure, -1
 		' is returned and the stored value is left unchanged.
-		Static _processoreCount As Integer = 0
+		Static _processorCount As Integer = 0
 		Try
 			Dim mos As New ManagementObjectSearcher("Select NumberOfProcessors from Win32_ComputerSystem")
 			For Each mo As ManagementBaseObject In mos.Get()
-				_processoreCount = CInt(mo("NumberOfProcessors"))
+				_processorCount = CInt(mo("NumberOfProcessors"))
 			Next
 		Catch ex As Exception
 			Return -1
 		End Try
-		Return _processoreCount
+		Return _processorCount
 	End Function
 
 	Public Function GetCpuCoreCountPhysical() As Integer Implements IHostInfoTools_cls.GetCpuCoreCountPhysical

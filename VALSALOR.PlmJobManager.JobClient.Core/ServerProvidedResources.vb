@@ -126,12 +126,12 @@ Public Class ServerProvidedResources
         ' The three newest folders always stay. Of the rest, only those older than both the
         ' version just installed and today minus 30 days are deleted. Example: with five folders,
         ' the oldest two being 10 and 45 days old, only the 45-day one goes.
-        Dim oudatedFolders = allFolders.OrderByDescending(Function(x) x.VersionTimestamp).
+        Dim outdatedFolders = allFolders.OrderByDescending(Function(x) x.VersionTimestamp).
             Skip(3).
             Where(Function(x) x.VersionTimestamp < versionTimestamp AndAlso x.VersionTimestamp < Date.Today.AddDays(-30))
 
         ' Failed deletions are only logged; the install still counts as successful.
-        For Each folder As ServerProvidedResourcesDirectory In oudatedFolders
+        For Each folder As ServerProvidedResourcesDirectory In outdatedFolders
             If TryDeleteFolder("outdated resource folder", folder.FullName) = False Then
                 log.Warn("Failed to delete outdated resource version {0}: {1}", folder.VersionTimestamp, folder.FullName)
             End If

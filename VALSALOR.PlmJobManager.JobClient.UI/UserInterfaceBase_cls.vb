@@ -353,7 +353,7 @@ Public MustInherit Class UserInterfaceBase_cls
   ''' <summary>
   ''' Same pattern as TryGetHostDriveSettings, for memory usage settings.
   ''' </summary>
-  Protected Function TryGetHostMemoryUsageSettings() As (Result As Boolean, HostCPUUtilizationSettings As HostMemoryUsageSettings_cls, HostInfos As HostInfo_cls)
+  Protected Function TryGetHostMemoryUsageSettings() As (Result As Boolean, HostMemoryUsageSettings As HostMemoryUsageSettings_cls, HostInfos As HostInfo_cls)
     Dim GetHostInfosResult As (Result As Boolean, HostInfos As HostInfo_cls)
     Dim Result As Boolean
 
