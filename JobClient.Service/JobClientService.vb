@@ -250,7 +250,7 @@ Public Class JobClientService
       End If
 
       ' Fall back to using some other existing event source. If we cannot find one, return False
-      Dim FallbackEventSource As Object = Nothing
+      Dim FallbackEventSource As String = Nothing
       Try
          ' The key is opened read-only; only its existence is checked.
          Using regKey As RegistryKey = Registry.LocalMachine.OpenSubKey($"{EventLogBaseKeyPath}\Application\.NET Runtime", False)
@@ -263,13 +263,13 @@ Public Class JobClientService
          FallbackEventSource = Nothing
       End Try
 
-      If Not String.IsNullOrEmpty(CStr(FallbackEventSource)) Then
+      If Not String.IsNullOrEmpty(FallbackEventSource) Then
          Try
             EventLog.Log = "Application"
             ' There is a bug in the .NET Framework when using EventLog.Source:
             ' Even when an exception is caught that Initialization.EventLog.SyncObject remains locked.
             ' It will block forever. We only call these functions once.
-            EventLog.Source = CStr(FallbackEventSource)
+            EventLog.Source = FallbackEventSource
             Return True
          Catch
          End Try

@@ -87,7 +87,7 @@ Public Class WinFormsGUI
                 AddExecutingJob(ExecutingJobInformation)
                 If ExecutingJobInformation.JobInformationTyp = JobClient.Core.JobExecuting.JobInformationType.ExecutionJoined Then
                     WriteLineToExecutingJob(ExecutingJobInformation, String.Format("Found still running JobProcess: {0}", ExecutingJobInformation.ExecutingJob.JobPaketName))
-                    WriteLineToExecutingJob(ExecutingJobInformation, String.Format("You will not see any progress of this running job."))
+                    WriteLineToExecutingJob(ExecutingJobInformation, "You will not see any progress of this running job.")
                 End If
 
 

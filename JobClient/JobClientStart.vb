@@ -61,7 +61,7 @@ Module JobClientStart
             Dim msg As String
             msg = String.Format("{0}{1} JobClient:Start NO,{2} - because only one instance at a time is allowed.{3}", vbNewLine, vbNewLine, vbNewLine, vbNewLine)
             ' The second copy uses the UI only to set the title and colours. It never calls Run.
-            Call DirectCast(New ConsoleUI_cls(My.Application.CommandLineArgs), IUserInterface).SetWindowTitleAndBackgroundColor()
+            Call New ConsoleUI_cls(My.Application.CommandLineArgs).SetWindowTitleAndBackgroundColor()
             Console.ForegroundColor = ConsoleColor.Red
             Console.Beep()
             ConsoleTools.Timeout(10000, msg)

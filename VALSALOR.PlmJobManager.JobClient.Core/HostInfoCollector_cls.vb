@@ -105,11 +105,9 @@ Public Class HostInfoCollector_cls
 	End Function
 
 	Private Function GetServerProvidedResourcesVersionInformation() As ServerProvidedResourcesVersionInformation
-		Dim SrvProvidedResourcesType = GetType(IServerProvidedResources)
 		' Resolved from the shared Unity container on every call. Unity throws if the type is
 		' not registered.
-		Dim ISrvProvidedResourcesInstance = DirectCast(Tools.JF_Unity.GetUnityContainer.Resolve(SrvProvidedResourcesType),IServerProvidedResources)
-        Return ISrvProvidedResourcesInstance.GetResourcesVersionInformation
+		Return Tools.JF_Unity.GetUnityContainer.Resolve(Of IServerProvidedResources)().GetResourcesVersionInformation
 	End Function
 
 	Private Function CheckIfRebootIsRequired() As Boolean

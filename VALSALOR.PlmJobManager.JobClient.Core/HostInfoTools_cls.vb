@@ -149,8 +149,7 @@ Public Class HostInfoTools_cls
             memoryCounter = PerformanceCounterCreate("Memory", "Available Bytes", "")
             memoryCounter_isCreated = True
         End If
-        Dim result As Single = PerformanceCounterGetNextValue(memoryCounter) / 1048576
-        Return result
+        Return PerformanceCounterGetNextValue(memoryCounter) / 1048576
     End Function
 
     Public Function GetCpuUsage() As Single Implements IHostInfoTools_cls.GetCpuUsage
@@ -162,8 +161,7 @@ Public Class HostInfoTools_cls
             cpuCounter = PerformanceCounterCreate("Processor", "% Processor Time", "_Total")
             cpuCounter_isCreated = True
         End If
-        Dim result As Single = PerformanceCounterGetNextValue(cpuCounter)
-        Return result
+        Return PerformanceCounterGetNextValue(cpuCounter)
     End Function
 
     Public Function PerformanceCounterCreate(ByVal categoryName As String, ByVal counterName As String, ByVal instanceName As String) As Diagnostics.PerformanceCounter
@@ -188,8 +186,7 @@ Public Class HostInfoTools_cls
 
     Public Function PerformanceCounterGetNextValue(ByVal performanceCounter As Diagnostics.PerformanceCounter) As Single
         If performanceCounter IsNot Nothing Then
-            Dim result = performanceCounter.NextValue()
-            Return result
+            Return performanceCounter.NextValue()
         End If
         Return -1
     End Function

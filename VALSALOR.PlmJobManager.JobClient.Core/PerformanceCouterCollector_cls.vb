@@ -35,7 +35,7 @@ Public Class PerformanceCouterCollector_cls
             ' The sample count is span / interval, so 60 s at 1000 ms gives 60, capped at the
             ' samples stored. A negative span gives a negative count, which GetLastNItems
             ' rejects with an exception not caught here.
-            Dim result = CpuUsageHistory.GetLastNItems(CInt((TimeSpan.TotalMilliseconds) / CollectIntervalMilliseconds))
+            Dim result = CpuUsageHistory.GetLastNItems(CInt(TimeSpan.TotalMilliseconds / CollectIntervalMilliseconds))
             CpuUsageHistoryLock.ReleaseReaderLock()
             Return result
         Catch ex As ApplicationException
@@ -46,7 +46,7 @@ Public Class PerformanceCouterCollector_cls
     Public Function GetFreeRamHistory(ByVal TimeSpan As TimeSpan) As IEnumerable(Of Single) Implements IPerformanceCouterCollector_cls.GetFreeRamHistory
         Try
             FreeRamHistoryLock.AcquireReaderLock(10)
-            Dim result = FreeRamHistory.GetLastNItems(CInt((TimeSpan.TotalMilliseconds) / CollectIntervalMilliseconds))
+            Dim result = FreeRamHistory.GetLastNItems(CInt(TimeSpan.TotalMilliseconds / CollectIntervalMilliseconds))
             FreeRamHistoryLock.ReleaseReaderLock()
             Return result
         Catch ex As ApplicationException

@@ -29,7 +29,7 @@ Public Class ServerProvidedResources
 
         '1]  Read current resources timestamp
         Dim currentResources As ServerProvidedResourcesDirectory = paths.Appl_ServerProvidedResources_GetCurrent
-        Dim currentResourcesTimestamp As DateTime? = CType(Nothing, DateTime?)
+        Dim currentResourcesTimestamp As DateTime? = Nothing
 
         If (currentResources IsNot Nothing) Then
             currentResourcesTimestamp = currentResources.VersionTimestamp
@@ -205,8 +205,7 @@ Public Class ServerProvidedResources
     ''' Resolves from the Unity container on every call, so nothing is cached in this class.
     ''' </summary>
     Private Function GetService(Of TInterface)() As TInterface
-        Dim type As System.Type = GetType(TInterface)
-        Return DirectCast(VALSALOR.Tools.JF_Unity.GetUnityContainer.Resolve(type, Nothing, New Unity.Resolution.ParameterOverride("", "")), TInterface)
+        Return VALSALOR.Tools.JF_Unity.GetUnityContainer.Resolve(Of TInterface)(New Unity.Resolution.ParameterOverride("", ""))
     End Function
 
 #Region " Can be removed once ServerProvidedResources.Version.TXT can be ignored "

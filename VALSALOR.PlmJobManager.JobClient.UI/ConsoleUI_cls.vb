@@ -265,7 +265,7 @@ Public Class ConsoleUI_cls
         ' ends at once without showing anything. It is cleared when the form's Run returns.
         If Debugger Is Nothing Then
             Log.Debug("Starting Debugger Form")
-            Debugger = CType(VALSALOR.Tools.JF_Unity.GetUnityContainer().Resolve(GetType(IDebugger), Nothing, New Unity.Resolution.ResolverOverride() {New Unity.Resolution.ParameterOverride("", "")}), IDebugger)
+            Debugger = VALSALOR.Tools.JF_Unity.GetUnityContainer().Resolve(Of IDebugger)(New Unity.Resolution.ParameterOverride("", ""))
             Debugger.Show()
             ' The closing message is printed only after Run returns. Until then this thread stays
             ' busy with the form.
@@ -379,7 +379,7 @@ Public Class ConsoleUI_cls
         MyBase.ChangeJobClientModeTo(JobClientMode, setToPreviousMode_p)
         ' The mode is shown by its enum name, and the time is appended by
         ' PrintLocalMessageWithTimeStamp.
-        Dim sDisplayText As String = String.Format("JobClient Mode changed to {0}", JobClientMode, Date.Now.ToLongTimeString)
+        Dim sDisplayText As String = String.Format("JobClient Mode changed to {0}", JobClientMode)
         PrintLocalMessageWithTimeStamp(sDisplayText)
     End Sub
 
@@ -642,7 +642,7 @@ Public Class ConsoleUI_cls
                         'nothing to do
                 End Select
                 If Not printPreps Then
-                    PrintLocalMessageWithoutPrefix($"Diskspace Condition....: {hostInfo.LocalDrives.DiskSpaceConditionStringGet((hostDriveSettings))}")
+                    PrintLocalMessageWithoutPrefix($"Diskspace Condition....: {hostInfo.LocalDrives.DiskSpaceConditionStringGet(hostDriveSettings)}")
                     printPreps = True
                 End If
                 PrintLocalMessageWithColor($"Local Diskspace status.: {singleDriveStatus.Message}", ConsoleForeGroundColor, Console.BackgroundColor, False)
@@ -661,7 +661,7 @@ Public Class ConsoleUI_cls
 
         ' Nothing is printed when the CPU settings cannot be read.
         If stateOK Then
-            Dim result = hostInfo.CPUUtilizationResultGet((cpuUtilizationSettings))
+            Dim result = hostInfo.CPUUtilizationResultGet(cpuUtilizationSettings)
 
             Dim ConsoleForeGroundColor As ConsoleColor
             PrintLocalMessageWithoutPrefix("")
@@ -717,7 +717,7 @@ Public Class ConsoleUI_cls
             hostInfo.freeRamMB = 1
         End Try
 
-        Dim result = hostInfo.MemoryUsageResultGet((memoryUsageSettings))
+        Dim result = hostInfo.MemoryUsageResultGet(memoryUsageSettings)
 
         Dim ConsoleForeGroundColor As ConsoleColor
         PrintLocalMessageWithoutPrefix("")
