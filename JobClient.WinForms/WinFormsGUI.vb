@@ -171,7 +171,7 @@ Public Class WinFormsGUI
 
         AppInfo = My.Application.Info
 
-        ' For example "Product v2.3  //  current workingMode: Operation". Build and revision
+        ' For example "Product v2.3  //  current workingMode: Automatic". Build and revision
         ' numbers are left out.
         sb.Append(String.Format("{0} v{1}.{2}", AppInfo.ProductName, AppInfo.Version.Major, AppInfo.Version.Minor))
         sb.Append("  //  current workingMode: ").Append(JobClientMode.ToString)
@@ -233,7 +233,7 @@ Public Class WinFormsGUI
 
     ''' <summary>
     ''' Output for a job name with no open tab is dropped. That covers anything arriving before
-    ''' JobProcessStarted or after JobProcessEnd.
+    ''' ExecutionStarted or after ExecutingFinished.
     ''' </summary>
     Private Sub WriteLineToExecutingJob(ExecutingJobInformation As Core.JobExecuting.ExecutingJobInformation_cls)
         If ExecutingJobForms.ContainsKey(ExecutingJobInformation.ExecutingJob.JobPaketName) = True Then
@@ -249,7 +249,7 @@ Public Class WinFormsGUI
 
 
     ''' <summary>
-    ''' The form is closed first and then removed from the map. A later JobProcessEnd for the same
+    ''' The form is closed first and then removed from the map. A later ExecutingFinished for the same
     ''' name does nothing.
     ''' </summary>
     Private Sub RemoveExecutingJob(ExecutingJobInformation As Core.JobExecuting.ExecutingJobInformation_cls)

@@ -338,7 +338,7 @@ Public Class ConsoleUI_cls
     End Sub
 
     ''' <summary>
-    ''' This maps a direction to a lowercase word. Any value other than Receiving or Sending gives
+    ''' This maps a direction to a lowercase word. Any value other than ServerToClient or ClientToServer gives
     ''' "unknown".
     ''' </summary>
     Private Overloads Function GetDirectionMeaning(direction As TransferDirection) As String
@@ -357,7 +357,7 @@ Public Class ConsoleUI_cls
     Public Overrides Sub IN_ExecutingJobInformationReport(ExecutingJobInformation As Core.JobExecuting.ExecutingJobInformation_cls)
 
         Select Case ExecutingJobInformation.JobInformationTyp
-            ' JobEnd and OutputData print the same captured message. All other types print
+            ' ExecutingFinished and StandardOutputData print the same captured message. All other types print
             ' nothing.
             Case Core.JobExecuting.JobInformationType.ExecutingFinished
                 Console.WriteLine("")
