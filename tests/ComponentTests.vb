@@ -18,7 +18,7 @@ Public Class SettingsProbe
     End Function
 End Class
 
-Public Class BuildTests
+Public Class ComponentTests
 
     <Theory>
     <InlineData("/ServerSettingsXML_DPNE {xml}", "IP: 127.0.0.1:36143  Automatic Normal")>
